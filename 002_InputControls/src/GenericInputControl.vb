@@ -76,7 +76,7 @@ Public Class GenericInputControl
         End If
 
 
-        If Not old Is Nothing Then
+        If Not old Is Nothing AndAlso Not old Is Me.inputcontrol Then
             ' The values are copied while the old child is still in the tree, and only then is it
             ' removed. Removing it first would drop the settings that are not kept in ViewState.
             Me.CopyValuesBetweenControls(old, Me.inputcontrol)
