@@ -1,6 +1,6 @@
-Imports Cdm.DataCore.Budget
-Imports Cdm.DataCore.Entities
-Imports Cdm.DataCore.LookupTables
+Imports Priverio.DataCore.Budget
+Imports Priverio.DataCore.Entities
+Imports Priverio.DataCore.LookupTables
 Imports Syncfusion.XlsIO
 Imports System.IO
 Imports System.Text
@@ -19,7 +19,7 @@ Public Class ExpenditureReport
     ''' <param name="approvedPlan"></param>
     ''' <param name="template"></param>
     ''' <returns>Excel file path and name</returns>
-    Public Function DownloadExpenditureReport(ByVal approvedPlan As Cdm.DataCore.Budget.ApprovedSpendingPlan, ByVal template As String, ByVal expenditureReportName As String) As String
+    Public Function DownloadExpenditureReport(ByVal approvedPlan As Priverio.DataCore.Budget.ApprovedSpendingPlan, ByVal template As String, ByVal expenditureReportName As String) As String
         Dim extension As String
         Dim lastColumn As Integer
         summaryTable.Clear()
@@ -38,9 +38,9 @@ Public Class ExpenditureReport
         Dim xlBook As IWorkbook
         Dim filename As String = System.IO.Path.GetDirectoryName(template) & "\ExpenditureReport(Part(" & approvedPlan.ParticipantId & "))" & extension
         Dim Budget As Budget = Budget.Retrieve(approvedPlan.BudgetId)
-        Dim participant As Participant = Cdm.DataCore.Entities.Participant.Retrieve(approvedPlan.ParticipantId)
+        Dim participant As Participant = Priverio.DataCore.Entities.Participant.Retrieve(approvedPlan.ParticipantId)
         'Get Maximum Number of Columns
-        totalColumn = Cdm.DataCore.Budget.ColumnCount.GetMaxExpenditureReportColumns + 1
+        totalColumn = Priverio.DataCore.Budget.ColumnCount.GetMaxExpenditureReportColumns + 1
         xlBook = xlApp.Excel.Workbooks.Open(template)
         Dim xlSheet As IWorksheet = xlBook.Worksheets(0)
         Dim categories As List(Of LuAdminBudgetCategory) = LuAdminBudgetCategory.ListForSpendingPlan
@@ -148,7 +148,7 @@ Public Class ExpenditureReport
         Dim dohColumn As Integer
         Dim collHeaders As List(Of LuAdminBudgetCategoryHeader)
         Dim i As Integer
-        Dim itemList As New List(Of Cdm.DataCore.Budget.ExpenditureReportItem)
+        Dim itemList As New List(Of Priverio.DataCore.Budget.ExpenditureReportItem)
         Dim dateOfServiceField As String = ""
         If (String.IsNullOrEmpty(category.ExpenditureReportDisplayName)) Then
             categoryName = category.DisplayName
@@ -362,10 +362,10 @@ Public Class ExpenditureReport
         Dim headerDesc As String
         Dim j As Integer
         Dim cell As IRange
-        Dim itemList As List(Of Cdm.DataCore.LookupTables.LuItemCode)
-        Dim itemItem As Cdm.DataCore.LookupTables.LuItemCode
-        Dim serviceList As List(Of Cdm.DataCore.LookupTables.LuServiceCode)
-        Dim serviceItem As Cdm.DataCore.LookupTables.LuServiceCode
+        Dim itemList As List(Of Priverio.DataCore.LookupTables.LuItemCode)
+        Dim itemItem As Priverio.DataCore.LookupTables.LuItemCode
+        Dim serviceList As List(Of Priverio.DataCore.LookupTables.LuServiceCode)
+        Dim serviceItem As Priverio.DataCore.LookupTables.LuServiceCode
         Dim exists As Boolean
         'if there are no rows and it is the first check then set first row to currentrow
         If category.NumberOfLines = 0 Then
@@ -381,7 +381,7 @@ Public Class ExpenditureReport
         End If
         collHeaders = LuAdminBudgetCategoryHeader.ListByCategory(category.BudgetCategoryId, False)
         itemList = LuItemCode.ListAll
-        serviceList = Cdm.DataCore.LookupTables.LuServiceCode.ListAll
+        serviceList = Priverio.DataCore.LookupTables.LuServiceCode.ListAll
         For i = 0 To collHeaders.Count - 1
             cell = sheet1.Range(currentRow, firstColumn)
             Do While sheet1.Range(currentRow - 1, firstColumn).Value = Nothing And firstColumn < maxColumn
@@ -393,9 +393,9 @@ Public Class ExpenditureReport
 
             For j = currentRow To lastRow
                 exists = True
-                Dim field As Cdm.DataCore.Budget.ExpenditureReportItem
+                Dim field As Priverio.DataCore.Budget.ExpenditureReportItem
                 If sheet1.Range(j, firstColumn).DisplayText <> Nothing Then
-                    field = Cdm.DataCore.Budget.ExpenditureReportItem.GetNew()
+                    field = Priverio.DataCore.Budget.ExpenditureReportItem.GetNew()
                     field.SpendingPlanId = spendingPlanId
                     field.BudgetCategoryHeaderId = collHeaders(i).BudgetCategoryHeaderId
                     'Fix the Preparer address not able to save issue Bug- 5429
@@ -452,7 +452,7 @@ Public Class ExpenditureReport
         Dim xlApp As New ExcelEngine
         Dim currentDate As Date = DateTime.Now
         'Get Maximum Number of Columns
-        totalColumn = Cdm.DataCore.Budget.ColumnCount.GetMaxExpenditureReportColumns + 1
+        totalColumn = Priverio.DataCore.Budget.ColumnCount.GetMaxExpenditureReportColumns + 1
         If ExpenditureReportFilename.ToLower.EndsWith(".xlsx") Then
             xlApp.Excel.DefaultVersion = ExcelVersion.Excel2007
         Else
@@ -466,10 +466,10 @@ Public Class ExpenditureReport
         Dim budgetId As Integer = header.BudgetId
         Dim participantId As Integer = header.ParticipantId
         Dim spendingPlanid As Integer = header.SpendingPlanId
-        Dim participant As Participant = Cdm.DataCore.Entities.Participant.Retrieve(participantId)
+        Dim participant As Participant = Priverio.DataCore.Entities.Participant.Retrieve(participantId)
         Dim budget As Budget = Budget.Retrieve(budgetId)
         If participantId <> inputParticipantId Then
-            Dim msg As String = "The Expenditure spreadsheet file is for a participant named " + participant.FullName + ".  You are currently working with " + DirectCast(Cdm.DataCore.Entities.Participant.Retrieve(inputParticipantId), Cdm.DataCore.Entities.Participant).FullName + ".  Upload has been canceled."
+            Dim msg As String = "The Expenditure spreadsheet file is for a participant named " + participant.FullName + ".  You are currently working with " + DirectCast(Priverio.DataCore.Entities.Participant.Retrieve(inputParticipantId), Priverio.DataCore.Entities.Participant).FullName + ".  Upload has been canceled."
             Throw New Exception(msg)
         End If
 

@@ -5,11 +5,11 @@ Imports System.Linq
 
 Imports Syncfusion.XlsIO
 
-Imports Cdm.DataCore
-Imports Cdm.DataCore.Admin
-Imports Cdm.DataCore.Reference
-Imports Cdm.DataCore.LookupTables
-Imports Cdm.DataCore.Entities
+Imports Priverio.DataCore
+Imports Priverio.DataCore.Admin
+Imports Priverio.DataCore.Reference
+Imports Priverio.DataCore.LookupTables
+Imports Priverio.DataCore.Entities
 
 Public Class ParticipantFormMaker
 
@@ -124,7 +124,7 @@ Public Class ParticipantFormMaker
         SetFieldName(book, personalSheet.Range(13, COL_Value1), "CountyId")
         ' Dropdown columns 2 to 6 on this sheet come from the DDL_ constants, and each one must
         ' differ from the others.
-        CreateDropDown(personalSheet.Range(13, COL_Value1), DDL_COUNTY, "County", "County", Cdm.DataCore.LookupTables.LuCounty.ListAllArrayList())
+        CreateDropDown(personalSheet.Range(13, COL_Value1), DDL_COUNTY, "County", "County", Priverio.DataCore.LookupTables.LuCounty.ListAllArrayList())
         SetTitleText(personalSheet.Range(13, COL_Label2), "EmergencyContactName", reqFields)
         SetFieldName(book, personalSheet.Range(13, COL_Value2), "EmergencyContactName")
 
@@ -142,7 +142,7 @@ Public Class ParticipantFormMaker
 
         SetTitleText(personalSheet.Range(19, COL_Label1), "GenderId", reqFields)
         SetFieldName(book, personalSheet.Range(19, COL_Value1), "GenderId")
-        CreateDropDown(personalSheet.Range(19, COL_Value1), DDL_GENDER, "Gender", "Gender", Cdm.DataCore.LookupTables.LuGender.ListAllArrayList())
+        CreateDropDown(personalSheet.Range(19, COL_Value1), DDL_GENDER, "Gender", "Gender", Priverio.DataCore.LookupTables.LuGender.ListAllArrayList())
         SetTitleText(personalSheet.Range(19, COL_Label2), "PrimaryLanguage", reqFields)
         SetFieldName(book, personalSheet.Range(19, COL_Value2), "PrimaryLanguage")
 
@@ -157,11 +157,11 @@ Public Class ParticipantFormMaker
 
         SetTitleText(personalSheet.Range(23, COL_Label2), "RaceId", reqFields)
         SetFieldName(book, personalSheet.Range(23, COL_Value2), "RaceId")
-        CreateDropDown(personalSheet.Range(23, COL_Value2), DDL_RACE, "Race", "Race", Cdm.DataCore.LookupTables.LuRace.ListAllArrayList())
+        CreateDropDown(personalSheet.Range(23, COL_Value2), DDL_RACE, "Race", "Race", Priverio.DataCore.LookupTables.LuRace.ListAllArrayList())
 
         SetTitleText(personalSheet.Range(25, COL_Label1), "CaseStatusId", reqFields)
         SetFieldName(book, personalSheet.Range(25, COL_Value1), "CaseStatusId")
-        CreateDropDown(personalSheet.Range(25, COL_Value1), DDL_FILESTATUS, "FileStatus", "File Status", Cdm.DataCore.LookupTables.LuCaseStatus.ListAllArrayList())
+        CreateDropDown(personalSheet.Range(25, COL_Value1), DDL_FILESTATUS, "FileStatus", "File Status", Priverio.DataCore.LookupTables.LuCaseStatus.ListAllArrayList())
 
 
         ' Passing 27 rather than 25 leaves one blank row before the first special field on row 29.
@@ -366,7 +366,7 @@ Public Class ParticipantFormMaker
 
         SetTitleText(legalGuardianSheet.Range(17, COL_Label1), "LegalGuardianTypeId", reqFields)
         SetFieldName(book, legalGuardianSheet.Range(17, COL_Value1), "LegalGuardianTypeId")
-        CreateDropDown(legalGuardianSheet.Range(17, COL_Value1), DDL_GUARDIAN_TYPE, "LegalGuardianTypeId", "Type", Cdm.DataCore.LookupTables.LuLegalGuardianType.ListAllArrayList())
+        CreateDropDown(legalGuardianSheet.Range(17, COL_Value1), DDL_GUARDIAN_TYPE, "LegalGuardianTypeId", "Type", Priverio.DataCore.LookupTables.LuLegalGuardianType.ListAllArrayList())
 
 
         ' Passing 17, the last fixed row, puts the first special field on row 19.
@@ -505,7 +505,7 @@ Public Class ParticipantFormMaker
         SetFieldName(book, programSheet.Range(7, COL_Value1), "DisEnrollmentDate", "mm/dd/yyyy")
         SetTitleText(programSheet.Range(7, COL_Label2), "SourceOfEnrollmentId", reqFields)
         SetFieldName(book, programSheet.Range(7, COL_Value2), "SourceOfEnrollmentId")
-        CreateDropDown(programSheet.Range(7, COL_Value2), DDL_SOURCEOFENROLLMENT, "SourceOfEnrollment", "Source Of Enrollment", Cdm.DataCore.LookupTables.LuSourceOfEnrollment.ListAllArrayList())
+        CreateDropDown(programSheet.Range(7, COL_Value2), DDL_SOURCEOFENROLLMENT, "SourceOfEnrollment", "Source Of Enrollment", Priverio.DataCore.LookupTables.LuSourceOfEnrollment.ListAllArrayList())
 
         SetTitleText(programSheet.Range(9, COL_Label1), "LastPhoneMonitoringDate", reqFields)
         SetFieldName(book, programSheet.Range(9, COL_Value1), "LastPhoneMonitoringDate", "mm/dd/yyyy")
