@@ -18,12 +18,17 @@ Public MustInherit Class ConfigurableObject
     ''' <summary>The record's key, which its special field values carry.</summary>
     Protected MustOverride ReadOnly Property RecordId As Integer
 
+    ''' <summary>Properties are named as in Visual Basic, letter case ignored.</summary>
+    Private Function PropertyOf(ByVal propertyName As String) As Reflection.PropertyInfo
+        Return [GetType]().GetProperty(propertyName, Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.IgnoreCase)
+    End Function
+
     Public Function GetPropertyValue(ByVal propertyName As String) As Object
-        Return [GetType]().GetProperty(propertyName).GetValue(Me)
+        Return PropertyOf(propertyName).GetValue(Me)
     End Function
 
     Private Sub SetPropertyValue(ByVal propertyName As String, ByVal value As Object)
-        [GetType]().GetProperty(propertyName).SetValue(Me, value)
+        PropertyOf(propertyName).SetValue(Me, value)
     End Sub
 
     Private Shared Function NotValid(ByVal kind As String, ByVal text As String, ByVal displayName As String, ByVal section As String) As FormatException

@@ -63,7 +63,8 @@ Public Class IRange
 
     ''' <summary>
     ''' Text that reads as a number, an amount, a date or TRUE/FALSE is stored as such; "=..." is a
-    ''' formula and a leading apostrophe keeps the rest as text. A formula cell reads back as its
+    ''' formula and a leading apostrophe keeps the rest as text; a date before 1900, which a sheet
+    ''' cannot hold as a date, stays text. A formula cell reads back as its
     ''' formula, a date as its short date.
     ''' </summary>
     Public Property Value As String
@@ -109,7 +110,7 @@ Public Class IRange
         ElseIf text.Contains(culture.NumberFormat.CurrencySymbol) AndAlso Double.TryParse(text, NumberStyles.Currency, culture, number) Then
             cell.SetCellValue(number)
             If cell.CellStyle.DataFormat = 0 Then SetFormat(cell, "$#,##0.00")
-        ElseIf (text.Contains("/") OrElse text.Contains("-")) AndAlso Date.TryParse(text, culture, DateTimeStyles.None, day) Then
+        ElseIf (text.Contains("/") OrElse text.Contains("-")) AndAlso Date.TryParse(text, culture, DateTimeStyles.None, day) AndAlso day.Year >= 1900 Then
             cell.SetCellValue(day)
             If cell.CellStyle.DataFormat = 0 Then SetFormat(cell, "m/d/yyyy")
         Else
