@@ -91,4 +91,81 @@ Public Class SpendingPlanTests
         Assert.Equal("$172.25", sheet.Range("TotalAmount").DisplayText)
     End Sub
 
+    ''' <summary>A blank template without a budget, whose budget amount the user entered.</summary>
+    Private Function Unbudgeted() As String
+        Dim book As IWorkbook = Open(Blank(budgetId:=0))
+        Assert.False(book.Worksheets(0).Range(6, 8).CellStyle.Locked)
+        Dim header As New SpendingPlanHeader(book.Worksheets(0))
+        header.BudgetAmount = 5000
+        book.SaveAs(WorkFile("unbudgeted.xls"))
+        Return WorkFile("unbudgeted.xls")
+    End Function
+
+    <Fact>
+    Public Sub UploadOfABlankTemplateWithoutBudgetCreatesTheBudgetFromItsHeader()
+        Dim result = Upload(Fill(Unbudgeted()))
+        Assert.Equal("Successfully created budget and Spending Plan.", result.Message)
+        Dim created As Budget = Budget.Retrieve(result.Plan.BudgetId)
+        Assert.Equal(5000.0, created.BudgetAmount)
+        Assert.Equal(1, created.ParticipantId)
+        Assert.Equal(Finish, created.ExpirationDate)
+        Assert.Equal(2, created.BudgetId)
+    End Sub
+
+    <Fact>
+    Public Sub UploadAsksToConfirmANewVersionForTheSameDatesAndRefusesAnOverlap()
+        Dim file As String = Fill(Blank())
+        Upload(file)
+        Dim unconfirmed = Upload(file)
+        Assert.StartsWith("Confirm: ", unconfirmed.Message)
+        Assert.Equal(2, unconfirmed.Plan.Version)
+        Assert.Equal(0, unconfirmed.Plan.Id)
+        Dim confirmed = Upload(file, confirmed:=True)
+        Assert.Equal("Successfully created Spending Plan.", confirmed.Message)
+        Assert.Equal(2, StoredPlan.Retrieve(confirmed.Plan.Id).Version)
+
+        Dim book As IWorkbook = Open(file)
+        Dim header As New SpendingPlanHeader(book.Worksheets(0))
+        header.SpendingPlanStartDate = New Date(2024, 3, 1)
+        header.SpendingPlanEndDate = New Date(2024, 9, 30)
+        book.SaveAs(WorkFile("overlap.xls"))
+        Assert.StartsWith("Error: ", Upload(WorkFile("overlap.xls")).Message)
+    End Sub
+
+    <Fact>
+    Public Sub UploadRefusesAnotherParticipantsFileAndBadHeaderDates()
+        Dim file As String = Fill(Blank())
+        Dim other As Exception = Assert.Throws(Of Exception)(Function() Upload(file, participantId:=2))
+        Assert.Contains("Doe, Jane", other.Message)
+        Assert.Contains("Roe, Rita", other.Message)
+
+        Dim book As IWorkbook = Open(file)
+        Dim header As New SpendingPlanHeader(book.Worksheets(0))
+        header.SpendingPlanEndDate = New Date(2025, 3, 1)
+        Assert.False(header.DatesValid())
+        Assert.Equal("Spending Plan Dates should be within the budget dates of 1/1/2024 - 12/31/2024", header.DatesErrorMessage)
+        header.SpendingPlanStartDate = New Date(2025, 6, 1)
+        Assert.False(header.DatesValid())
+        Assert.Equal("Spending Plan Start Date should not be after end date.", header.DatesErrorMessage)
+        book.SaveAs(WorkFile("dates.xls"))
+        Assert.Throws(Of Exception)(Function() Upload(WorkFile("dates.xls")))
+    End Sub
+
+    <Fact>
+    Public Sub UploadWithAnUnknownCodeRemovesThePartialPlanAndItsNewBudget()
+        Dim result = Upload(Fill(Unbudgeted(), serviceCode:="X999"))
+        Assert.Equal("Invalid Service/Item Code(s)", result.Message)
+        Assert.Null(StoredPlan.Retrieve(result.Plan.Id))
+        Assert.Empty(Items(result.Plan.Id, 11))
+        Assert.Null(Budget.Retrieve(2))
+        Assert.NotNull(Budget.Retrieve(1))
+    End Sub
+
+    <Fact>
+    Public Sub UploadOfAPlanWithoutAmountsSavesNothing()
+        Dim result = Upload(Blank())
+        Assert.Equal("There is no data in this Spending Plan", result.Message)
+        Assert.Null(StoredPlan.Retrieve(result.Plan.Id))
+    End Sub
+
 End Class
