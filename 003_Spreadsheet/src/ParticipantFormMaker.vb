@@ -85,6 +85,7 @@ Public Class ParticipantFormMaker
 
         workbook.Close()
         xlsEngine.Dispose()
+        Return True
 
     End Function
 

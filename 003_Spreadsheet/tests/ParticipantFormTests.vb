@@ -9,7 +9,7 @@ Public Class ParticipantFormTests
     <Fact>
     Public Sub CreateNewFormWritesTheSevenSheetEntryForm()
         Dim file As String = WorkFile("blank.xls")
-        Call New ParticipantFormMaker().CreateNewForm(file, "Priverio", "", "Department of Aging")
+        Assert.True(New ParticipantFormMaker().CreateNewForm(file, "Priverio", "", "Department of Aging"))
         Dim book As IWorkbook = Open(file)
         Dim names As String() = Enumerable.Range(0, book.Worksheets.Count).Select(Function(i) book.Worksheets(i).Name).ToArray()
         Assert.Equal({"Personal Info", "Program Info", "Agency Info", "Legal Guardian", "Participant Representative", "Employees", "Medical Providers"}, names)
