@@ -26,6 +26,17 @@ Public Class ScrollingGridView
         End Set
     End Property
 
+    ''' <summary>
+    ''' Renders as GridView does on .NET: the prepared rows inside a div, through RenderContents.
+    ''' Mono's GridView writes its own table here and would never call RenderContents.
+    ''' </summary>
+    Protected Overrides Sub Render(ByVal writer As System.Web.UI.HtmlTextWriter)
+        PrepareControlHierarchy()
+        writer.RenderBeginTag(HtmlTextWriterTag.Div)
+        RenderContents(writer)
+        writer.RenderEndTag()
+    End Sub
+
     Protected Overrides Sub RenderContents(ByVal output As System.Web.UI.HtmlTextWriter)
         Const tableStart = "<table class=""{0}"" summary=""{1}"" cellspacing=""{2}"" cellpadding=""{3}"" align=""{4}"" rules=""cols"" border=""1"" style=""border-color:{5};border-style:Solid;{6}border-collapse:collapse;{7}"" id=""{8}"">"
         Dim bid As String

@@ -53,6 +53,7 @@ Public Class ValidationErrorSummary
             Return messageLabel.Text
         End Get
         Set(value As String)
+            EnsureChildControls()
             messageLabel.Text = value
         End Set
     End Property
@@ -66,6 +67,7 @@ Public Class ValidationErrorSummary
             Return iconImage.ImageUrl
         End Get
         Set(value As String)
+            EnsureChildControls()
             iconImage.ImageUrl = value
         End Set
     End Property

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Web
 Imports System.Web.Hosting
+Imports System.Web.SessionState
 Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
 
@@ -10,6 +11,7 @@ Imports System.Web.UI.HtmlControls
 ''' </summary>
 Public Class ScenarioPage
     Inherits Page
+    Implements IRequiresSessionState
 
     Friend Shared Scenario As Action(Of ScenarioPage)
 
@@ -20,6 +22,8 @@ Public Class ScenarioPage
     End Sub
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        ' As for a page compiled from its .aspx file.
+        AppRelativeVirtualPath = Request.AppRelativeCurrentExecutionFilePath
         Form.ID = "form1"
         Controls.Add(Form)
         Scenario(Me)
@@ -42,19 +46,19 @@ Public Class PageHost
     Private Shared host As PageHost
     Private Shared ReadOnly gate As New Object
 
-    Public Function Process(ByVal scenario As Action(Of ScenarioPage), ByVal query As String) As String
+    Public Function Process(ByVal scenario As Action(Of ScenarioPage), ByVal page As String, ByVal query As String) As String
         ScenarioPage.Scenario = scenario
         Using writer As New StringWriter()
-            HttpRuntime.ProcessRequest(New SimpleWorkerRequest("scenario.axd", query, writer))
+            HttpRuntime.ProcessRequest(New SimpleWorkerRequest(page, query, writer))
             Return writer.ToString()
         End Using
     End Function
 
     ''' <summary>
     ''' Serves one request for the page that scenario builds; a query that names __EVENTTARGET is a
-    ''' postback whose posted values are the query's.
+    ''' postback whose posted values are the query's. Every .aspx page is served this way.
     ''' </summary>
-    Public Shared Function Render(ByVal scenario As Action(Of ScenarioPage), Optional ByVal query As String = "") As String
+    Public Shared Function Render(ByVal scenario As Action(Of ScenarioPage), Optional ByVal query As String = "", Optional ByVal page As String = "scenario.aspx") As String
         SyncLock gate
             If host Is Nothing Then
                 Dim appDir As String = Path.Combine(Path.GetTempPath(), "inputcontrols-tests-" & Diagnostics.Process.GetCurrentProcess().Id)
@@ -66,11 +70,11 @@ Public Class PageHost
                     "<configuration><system.web>" &
                     "<globalization culture=""en-US"" uiCulture=""en-US""/>" &
                     "<pages enableEventValidation=""false"" enableViewStateMac=""false""/>" &
-                    "<httpHandlers><add verb=""*"" path=""scenario.axd"" type=""InputControls.Tests.ScenarioPage, InputControls.Tests""/></httpHandlers>" &
+                    "<httpHandlers><add verb=""*"" path=""*.aspx"" type=""InputControls.Tests.ScenarioPage, InputControls.Tests""/></httpHandlers>" &
                     "</system.web></configuration>")
-                host = CType(ApplicationHost.CreateApplicationHost(GetType(PageHost), "/", appDir), PageHost)
+                host = CType(ApplicationHost.CreateApplicationHost(GetType(PageHost), "/app", appDir), PageHost)
             End If
-            Return host.Process(scenario, query)
+            Return host.Process(scenario, page, query)
         End SyncLock
     End Function
 End Class
