@@ -178,6 +178,8 @@ Public Class ReadOnlyInputControl
     Public Property Value As String Implements IInputControl.Value
         Get
             EnsureChildControls()
+            ' An unset value reads as "", as in the other input controls, which take it over.
+            If Me.ViewState.Item("value") Is Nothing Then Return ""
             Return CStr(Me.ViewState.Item("value"))
         End Get
         Set(value As String)

@@ -22,8 +22,11 @@ Public Class GenericInputControlTests
 
     Private Shared Sub EachType(ByVal page As ScenarioPage)
         For Each controlType As String In {"text", "CheckBox", "DROPDOWN", "date", "CHECKBOXLIST", "Radio", "ssn", "PHONE", "other", ""}
-            Dim field As GenericInputControl = AddField(page, "f" & page.Form.Controls.Count, controlType)
+            ' Markup may set the title first: the field then starts read-only and swaps to its type.
+            Dim field As New GenericInputControl With {.ID = "f" & page.Form.Controls.Count}
+            page.Form.Controls.Add(field)
             field.Title = controlType
+            field.ControlType = controlType
             page.Report(controlType, field.Controls(0).GetType().Name)
         Next
     End Sub
