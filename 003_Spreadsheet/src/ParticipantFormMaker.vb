@@ -58,7 +58,7 @@ Public Class ParticipantFormMaker
         Dim workbook As IWorkbook = xlsEngine.Excel.Workbooks.Create(7)
 
         ApplicationName = appName
-        ImagePath = imagePath
+        Me.ImagePath = imagePath
         DepartmentName = deptName
 
         ' Tab order comes from these indexes, not from the order of the calls below: Personal,

@@ -9,7 +9,13 @@ Public Class ParticipantFormTests
     <Fact>
     Public Sub CreateNewFormWritesTheSevenSheetEntryForm()
         Dim file As String = WorkFile("blank.xls")
-        Assert.True(New ParticipantFormMaker().CreateNewForm(file, "Priverio", "", "Department of Aging"))
+        Dim logo As String = Path.Combine(Work, "logo.png")
+        ' A 1x1 PNG.
+        IO.File.WriteAllBytes(logo, Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="))
+        Assert.True(New ParticipantFormMaker().CreateNewForm(file, "Priverio", logo, "Department of Aging"))
+        Using stream As Stream = IO.File.OpenRead(file)
+            Assert.Equal(7, NPOI.SS.UserModel.WorkbookFactory.Create(stream).GetAllPictures().Count)
+        End Using
         Dim book As IWorkbook = Open(file)
         Dim names As String() = Enumerable.Range(0, book.Worksheets.Count).Select(Function(i) book.Worksheets(i).Name).ToArray()
         Assert.Equal({"Personal Info", "Program Info", "Agency Info", "Legal Guardian", "Participant Representative", "Employees", "Medical Providers"}, names)
