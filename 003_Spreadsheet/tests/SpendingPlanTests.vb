@@ -168,4 +168,22 @@ Public Class SpendingPlanTests
         Assert.Null(StoredPlan.Retrieve(result.Plan.Id))
     End Sub
 
+    <Fact>
+    Public Sub AnXlsxTemplateGivesAnXlsxPlanThatUploads()
+        Dim file As String = New Spreadsheet.SpendingPlan().DownloadBlankTemplate(1, Template("plan.xlsx"), Start, Finish, 1, True, 1, "Plan 2024")
+        Assert.Equal(WorkFile("SpendingPlan(Part(1)).xlsx"), file)
+        Using stream As IO.Stream = IO.File.OpenRead(file)
+            Assert.IsType(Of NPOI.XSSF.UserModel.XSSFWorkbook)(NPOI.SS.UserModel.WorkbookFactory.Create(stream))
+        End Using
+        Dim book As IWorkbook = Open(file)
+        book.Worksheets(0).Range(17, 1).Value = "T1019 - Personal care"
+        book.Worksheets(0).Range(17, 4).Value = "12.50"
+        book.Worksheets(0).Range(17, 5).Value = "10"
+        book.SaveAs(WorkFile("filled.xlsx"))
+        Dim plan As New StoredPlan()
+        Assert.Equal("Successfully created Spending Plan.", New Spreadsheet.SpendingPlan().UploadSpendingPlan(WorkFile("filled.xlsx"), 1, "tester", plan, False, True))
+        Assert.Equal({"T1019 - Personal care"}, Items(plan.Id, 11))
+        Assert.Equal({"$125.00"}, Items(plan.Id, 17))
+    End Sub
+
 End Class
