@@ -172,13 +172,12 @@ Public Class ReadOnlyInputControl
     End Sub
 
     ''' <summary>
-    ''' The raw value lives in ViewState while the label holds the mapped text. Nothing is returned
-    ''' if it was never set.
+    ''' The raw value lives in ViewState while the label holds the mapped text. An empty string is
+    ''' returned if it was never set, as by the other input controls, which take it over on a swap.
     ''' </summary>
     Public Property Value As String Implements IInputControl.Value
         Get
             EnsureChildControls()
-            ' An unset value reads as "", as in the other input controls, which take it over.
             If Me.ViewState.Item("value") Is Nothing Then Return ""
             Return CStr(Me.ViewState.Item("value"))
         End Get
