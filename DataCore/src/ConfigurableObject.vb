@@ -99,8 +99,9 @@ Public MustInherit Class ConfigurableObject
     Private ReadOnly Property SpecialValues As List(Of SpecialFieldValue)
         Get
             If loadedSpecialValues Is Nothing Then
+                Dim fieldIds As List(Of Integer) = SpecialFieldsDisplay.Select(Function(f) f.SpecialFieldId).ToList()
                 loadedSpecialValues = If(RecordId = 0, New List(Of SpecialFieldValue),
-                    Store.All(Of SpecialFieldValue)().Where(Function(v) v.RecordId = RecordId AndAlso SpecialFieldsDisplay.Any(Function(f) f.SpecialFieldId = v.SpecialFieldId)).ToList())
+                    Store.All(Of SpecialFieldValue)().Where(Function(v) v.RecordId = RecordId AndAlso fieldIds.Contains(v.SpecialFieldId)).ToList())
             End If
             Return loadedSpecialValues
         End Get

@@ -109,10 +109,10 @@ Public Class IRange
             cell.SetCellValue(number)
         ElseIf text.Contains(culture.NumberFormat.CurrencySymbol) AndAlso Double.TryParse(text, NumberStyles.Currency, culture, number) Then
             cell.SetCellValue(number)
-            If cell.CellStyle.DataFormat = 0 Then SetFormat(cell, "$#,##0.00")
+            If cell.CellStyle.DataFormat = 0 Then Worksheet.Range(cell.RowIndex + 1, cell.ColumnIndex + 1).NumberFormat = "$#,##0.00"
         ElseIf (text.Contains("/") OrElse text.Contains("-")) AndAlso Date.TryParse(text, culture, DateTimeStyles.None, day) AndAlso day.Year >= 1900 Then
             cell.SetCellValue(day)
-            If cell.CellStyle.DataFormat = 0 Then SetFormat(cell, "m/d/yyyy")
+            If cell.CellStyle.DataFormat = 0 Then Worksheet.Range(cell.RowIndex + 1, cell.ColumnIndex + 1).NumberFormat = "m/d/yyyy"
         Else
             cell.SetCellValue(text)
         End If
@@ -191,11 +191,6 @@ Public Class IRange
             Return If(cell Is Nothing, Book.GetCellStyleAt(0), cell.CellStyle)
         End Get
     End Property
-
-    Private Sub SetFormat(ByVal cell As ICell, ByVal format As String)
-        cell.CellStyle = Worksheet.Workbook.ChangedStyle(cell.CellStyle, "format=" & format,
-            Sub(s) s.DataFormat = Book.CreateDataFormat().GetFormat(IStyle.QuoteDollar(format)))
-    End Sub
 
     ''' <summary>Draws the edges of the block.</summary>
     Public Sub BorderAround(ByVal lineStyle As ExcelLineStyle, ByVal color As Color)
@@ -320,7 +315,7 @@ Public Class IStyle
         End Set
     End Property
 
-    Friend Shared Function QuoteDollar(ByVal format As String) As String
+    Private Shared Function QuoteDollar(ByVal format As String) As String
         Dim result As New StringBuilder()
         Dim quoted As Boolean = False
         Dim bracketed As Boolean = False
