@@ -13,6 +13,7 @@ Public Class ExamplePage
     Inherits Page
 
     Private ReadOnly shown As New List(Of String)
+    Private ReadOnly people As New Dictionary(Of String, String) From {{"Bo", "Rome"}, {"Ada", "Paris"}}
 
     Private Function Field(ByVal id As String) As GenericInputControl
         Return DirectCast(FindControl(id), GenericInputControl)
@@ -29,6 +30,7 @@ Public Class ExamplePage
             New ToolbarItem With {.TagId = "Edit", .HRef = "~/Example.aspx", .ImagePath = "~/images/48folder_edit.png", .ItemWidth = 123, .SpanOffset = 0, .Title = "My File", .Target = "_self", .AltTag = "Edit"}}
         AddHandler DirectCast(FindControl("caseNav"), EditCaseSubNav).ChangeMenu, Sub(sender, args) shown.Add("Tab chosen: " & DirectCast(sender, EditCaseSubNav).SelectedButton)
         AddHandler DirectCast(FindControl("financialNav"), FinancialSubNav).ChangeMenu, Sub(sender, args) shown.Add("Financial tab chosen: " & DirectCast(sender, FinancialSubNav).SelectedButton)
+        AddHandler DirectCast(FindControl("grid"), ScrollingGridView).Sorting, AddressOf SortGrid
     End Sub
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
@@ -46,8 +48,16 @@ Public Class ExamplePage
         End If
         Dim grid As ScrollingGridView = DirectCast(FindControl("grid"), ScrollingGridView)
         grid.StatusText = "2 rows"
-        grid.DataSource = New Dictionary(Of String, String) From {{"Ada", "Paris"}, {"Bo", "Rome"}}
+        grid.DataSource = people
         grid.DataBind()
+    End Sub
+
+    ''' <summary>A grid bound to a plain list leaves sorting to its page: the rows are ordered by the chosen column and bound again.</summary>
+    Private Sub SortGrid(ByVal sender As Object, ByVal e As GridViewSortEventArgs)
+        Dim grid As ScrollingGridView = DirectCast(sender, ScrollingGridView)
+        grid.DataSource = people.OrderBy(Function(row) DataBinder.Eval(row, e.SortExpression)).ToList()
+        grid.DataBind()
+        shown.Add("Sorted by " & e.SortExpression)
     End Sub
 
     Private Shared Sub Bind(ByVal field As GenericInputControl, ByVal texts As String())

@@ -4,20 +4,23 @@ Imports System.Web
 Imports System.Web.Hosting
 
 ''' <summary>
-''' Serves this folder's pages on 127.0.0.1 (port as the argument, 8080 by default): each request
-''' goes to ASP.NET, hosted in this process, and its response back to the client.
+''' Serves this folder's pages on 127.0.0.1 (port as the argument, 8080 by default) under the virtual
+''' directory /InputControls, as the application is deployed: each request goes to ASP.NET, hosted in
+''' this process, and its response back to the client.
 ''' </summary>
 Public Class Host
     Inherits MarshalByRefObject
 
+    Private Const VirtualDirectory As String = "/InputControls"
+
     Public Shared Sub Main(ByVal args As String())
         Dim port As Integer = If(args.Length > 0, CInt(args(0)), 8080)
         Dim appDir As String = Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar))
-        Dim aspNet As Host = CType(ApplicationHost.CreateApplicationHost(GetType(Host), "/", appDir), Host)
+        Dim aspNet As Host = CType(ApplicationHost.CreateApplicationHost(GetType(Host), VirtualDirectory, appDir), Host)
         Dim listener As New HttpListener()
-        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        listener.Prefixes.Add("http://127.0.0.1:" & port & VirtualDirectory & "/")
         listener.Start()
-        Console.WriteLine("Serving {0} on http://127.0.0.1:{1}/Example.aspx", appDir, port)
+        Console.WriteLine("Serving {0} on http://127.0.0.1:{1}{2}/Example.aspx", appDir, port, VirtualDirectory)
         Do
             Dim context As HttpListenerContext = listener.GetContext()
             Dim body As Byte()
@@ -30,7 +33,7 @@ Public Class Host
                 headers(name) = context.Request.Headers(name)
             Next
             Dim url As Uri = context.Request.Url
-            Dim answer As Response = aspNet.Process(context.Request.HttpMethod, url.AbsolutePath.TrimStart("/"c), url.Query.TrimStart("?"c), headers, body)
+            Dim answer As Response = aspNet.Process(context.Request.HttpMethod, url.AbsolutePath.Substring(VirtualDirectory.Length).TrimStart("/"c), url.Query.TrimStart("?"c), headers, body)
             context.Response.StatusCode = answer.Status
             For Each header As KeyValuePair(Of String, String) In answer.Headers
                 If header.Key.Equals("Content-Length", StringComparison.OrdinalIgnoreCase) Then Continue For

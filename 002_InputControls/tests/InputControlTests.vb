@@ -55,19 +55,23 @@ Public Class InputControlTests
         Dim radio As RadioButtonListInputControl = Add(Of RadioButtonListInputControl)(page, "radio")
         radio.Title = "Fruit"
         Bind(radio)
+        Dim list As CheckBoxListInputControl = Add(Of CheckBoxListInputControl)(page, "list")
+        list.Title = "Fruit"
+        Bind(list)
     End Sub
 
     <Fact>
     Public Sub PostedValuesReadBackAsTheControlsKeepThem()
         Dim html As String = PageHost.Render(AddressOf PostedFields, PostBack &
             "&text$inpt=Ada&check$chk=on" &
-            "&drop$ddl=2&specialDrop$ddl=1&radio$radList=1")
+            "&drop$ddl=2&specialDrop$ddl=1&radio$radList=1&list$chklist$1=1&list$chklist$2=2")
         Assert.Contains("[text=Ada]", html)
         Assert.Contains("[check=True]", html)
         Assert.Contains("[uncheck=False]", html)
         Assert.Contains("[drop=2]", html)
         Assert.Contains("[specialDrop=Apple]", html)
         Assert.Contains("[radio=1]", html)
+        Assert.Contains("[list=1,2]", html)
     End Sub
 
     Private Shared Sub ListsMatchByValueOrText(ByVal page As ScenarioPage)
