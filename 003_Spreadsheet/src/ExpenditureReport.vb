@@ -306,6 +306,7 @@ Public Class ExpenditureReport
                 sheet1.Range(currentRow, firstColumnIndex - 2).CellStyle.Locked = False
                 sheet1.Range(currentRow, firstColumnIndex - 2).CellStyle.Color = Color.White
                 sheet1.Range(currentRow, firstColumnIndex - 2).CellStyle.NumberFormat = "mm/dd/yyyy"
+                sheet1.Range(currentRow, firstColumnIndex - 2).Value = dateOfServiceValue
                 Dim cl As Color = sheet1.Range(currentRow - 1, firstColumnIndex - 2).CellStyle.Color
                 If Not cl.Equals(Color.White) Then
                     sheet1.Range(currentRow - 1, firstColumnIndex - 2).Value = "Date Of Service"

@@ -65,8 +65,10 @@ Public Class ExpenditureReportTests
     End Sub
 
     <Fact>
-    Public Sub UploadExpenditureReportSavesThePaymentsThatHaveADateOfService()
+    Public Sub UploadExpenditureReportSavesThePaymentsThatHaveADateOfServiceOnceThroughARoundTrip()
         Assert.Equal("1", New Spreadsheet.ExpenditureReport().UploadExpenditureReport(Fill(Download()), 1, "tester", True))
+        ' The report downloaded with its saved payments, uploaded unchanged, keeps each payment once.
+        Assert.Equal("1", New Spreadsheet.ExpenditureReport().UploadExpenditureReport(Download(), 1, "tester", True))
         Assert.Equal({"T1019"}, Items(1, 11))
         Assert.Equal({"$50.00"}, Items(1, 17))
         Assert.Equal({"02/03/2024"}, Items(1, 16))
@@ -75,7 +77,10 @@ Public Class ExpenditureReportTests
         Assert.Equal({"$5.00"}, Items(1, 32))
         Dim again As IWorksheet = Open(Download()).Worksheets(0)
         Assert.Equal("T1019", again.Range(18, 1).Value)
+        Assert.Equal("", again.Range(19, 1).Value)
         Assert.Equal("$40.00", again.Range(25, 5).DisplayText)
+        Assert.Equal("02/28/2024", again.Range(30, 4).DisplayText)
+        Assert.Equal("$95.00", again.Range("TotalAmount").DisplayText)
     End Sub
 
     <Fact>

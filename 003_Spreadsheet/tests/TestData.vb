@@ -7,8 +7,8 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Each test starts from the seed data in a fresh data folder (the one that app.config names) and
-''' a fresh work folder, in en-US culture.
+''' Each test starts from the example's data folder, less its stored spending plan (copied to seed), in a fresh data
+''' folder (the one that app.config names) and a fresh work folder, in en-US culture.
 ''' </summary>
 Public MustInherit Class TestData
 
