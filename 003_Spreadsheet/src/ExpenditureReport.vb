@@ -483,6 +483,7 @@ Public Class ExpenditureReport
         currentRow = header.LastHeaderRow
         Dim categories As List(Of LuAdminBudgetCategory) = LuAdminBudgetCategory.ListForSpendingPlan
         Dim lastColumn As Integer
+        ExpenditureReportItem.RemoveByID(spendingPlanid)
         For i As Integer = 0 To categories.Count - 1
             currentRow = ReadCategory(xlSheet, currentRow, lastColumn, categories(i), spendingPlanid, loginName, currentDate, bValidateItemAndServiceCode)
             If currentRow = 0 Then

@@ -23,13 +23,13 @@ Public Class ExpenditureReportTests
     Private Function Fill(ByVal file As String, Optional ByVal serviceCode As String = "T1019") As String
         Dim book As IWorkbook = Open(file)
         Dim sheet As IWorksheet = book.Worksheets(0)
-        sheet.Range(18, 1).Value = serviceCode
-        sheet.Range(18, 2).Value = "12.50"
-        sheet.Range(18, 3).Value = "4"
-        sheet.Range(18, 4).Value = "2/3/2024"
-        sheet.Range(19, 1).Value = "T1019"
-        sheet.Range(19, 2).Value = "10"
-        sheet.Range(19, 3).Value = "1"
+        sheet.Range(18, 1).Value = "T1019"
+        sheet.Range(18, 2).Value = "10"
+        sheet.Range(18, 3).Value = "1"
+        sheet.Range(19, 1).Value = serviceCode
+        sheet.Range(19, 2).Value = "12.50"
+        sheet.Range(19, 3).Value = "4"
+        sheet.Range(19, 4).Value = "2/3/2024"
         sheet.Range(25, 1).Value = "G100"
         sheet.Range(25, 2).Value = "2/10/2024"
         sheet.Range(25, 5).Value = "40"
@@ -67,20 +67,23 @@ Public Class ExpenditureReportTests
     <Fact>
     Public Sub UploadExpenditureReportSavesThePaymentsThatHaveADateOfServiceOnceThroughARoundTrip()
         Assert.Equal("1", New Spreadsheet.ExpenditureReport().UploadExpenditureReport(Fill(Download()), 1, "tester", True))
-        ' The report downloaded with its saved payments, uploaded unchanged, keeps each payment once.
-        Assert.Equal("1", New Spreadsheet.ExpenditureReport().UploadExpenditureReport(Download(), 1, "tester", True))
+        ' The report downloaded with its saved payments, uploaded with the goods payment cleared, holds the plan's payments.
+        Dim book As IWorkbook = Open(Download())
+        book.Worksheets(0).Range(25, 1, 25, 5).Value = ""
+        book.SaveAs(WorkFile("cleared.xls"))
+        Assert.Equal("1", New Spreadsheet.ExpenditureReport().UploadExpenditureReport(WorkFile("cleared.xls"), 1, "tester", True))
         Assert.Equal({"T1019"}, Items(1, 11))
         Assert.Equal({"$50.00"}, Items(1, 17))
         Assert.Equal({"02/03/2024"}, Items(1, 16))
-        Assert.Equal({"G100"}, Items(1, 21))
-        Assert.Equal({"$40.00"}, Items(1, 23))
+        Assert.Empty(Items(1, 21))
+        Assert.Empty(Items(1, 23))
         Assert.Equal({"$5.00"}, Items(1, 32))
         Dim again As IWorksheet = Open(Download()).Worksheets(0)
         Assert.Equal("T1019", again.Range(18, 1).Value)
         Assert.Equal("", again.Range(19, 1).Value)
-        Assert.Equal("$40.00", again.Range(25, 5).DisplayText)
+        Assert.Equal("", again.Range(25, 1).Value)
         Assert.Equal("02/28/2024", again.Range(30, 4).DisplayText)
-        Assert.Equal("$95.00", again.Range("TotalAmount").DisplayText)
+        Assert.Equal("$55.00", again.Range("TotalAmount").DisplayText)
     End Sub
 
     <Fact>

@@ -15,12 +15,7 @@ Namespace Budget
             Return New ExpenditureReportItem()
         End Function
 
-        ''' <summary>Stores the item; a new item for the same plan, heading and sheet row takes the place of the stored one.</summary>
         Public Sub Persist()
-            If ExpenditureReportItemId = 0 Then
-                Dim stored As ExpenditureReportItem = Store.All(Of ExpenditureReportItem)().FirstOrDefault(Function(i) i.SpendingPlanId = SpendingPlanId AndAlso i.BudgetCategoryHeaderId = BudgetCategoryHeaderId AndAlso i.ItemNumber = ItemNumber)
-                If stored IsNot Nothing Then ExpenditureReportItemId = stored.ExpenditureReportItemId
-            End If
             Store.Put(Me, Function(i) i.ExpenditureReportItemId, Sub(i, id) i.ExpenditureReportItemId = id)
         End Sub
 
