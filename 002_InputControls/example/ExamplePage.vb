@@ -6,7 +6,7 @@ Imports Priverio.DataCore.Navigation
 Imports Priverio.DataCore.UserSecurity
 
 ''' <summary>
-''' The code of Example.aspx: fills the controls as an application page would and shows what a
+''' The code of case/Example.aspx: fills the controls as an application page would and shows what a
 ''' postback delivered.
 ''' </summary>
 Public Class ExamplePage
@@ -27,7 +27,7 @@ Public Class ExamplePage
         toolbar.SelectedItem = "Home"
         toolbar.Itemlist = New List(Of ToolbarItem) From {
             New ToolbarItem With {.TagId = "Home", .HRef = "~/Home.aspx", .ImagePath = "~/images/48home.png", .ItemWidth = 113, .SpanOffset = 13, .Title = "Home", .Target = "_self", .AltTag = "Home"},
-            New ToolbarItem With {.TagId = "Edit", .HRef = "~/Example.aspx", .ImagePath = "~/images/48folder_edit.png", .ItemWidth = 123, .SpanOffset = 0, .Title = "My File", .Target = "_self", .AltTag = "Edit"}}
+            New ToolbarItem With {.TagId = "Edit", .HRef = "~/case/Example.aspx", .ImagePath = "~/images/48folder_edit.png", .ItemWidth = 123, .SpanOffset = 0, .Title = "My File", .Target = "_self", .AltTag = "Edit"}}
         AddHandler DirectCast(FindControl("caseNav"), EditCaseSubNav).ChangeMenu, Sub(sender, args) shown.Add("Tab chosen: " & DirectCast(sender, EditCaseSubNav).SelectedButton)
         AddHandler DirectCast(FindControl("financialNav"), FinancialSubNav).ChangeMenu, Sub(sender, args) shown.Add("Financial tab chosen: " & DirectCast(sender, FinancialSubNav).SelectedButton)
         AddHandler DirectCast(FindControl("grid"), ScrollingGridView).Sorting, AddressOf SortGrid

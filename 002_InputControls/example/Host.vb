@@ -20,7 +20,7 @@ Public Class Host
         Dim listener As New HttpListener()
         listener.Prefixes.Add("http://127.0.0.1:" & port & VirtualDirectory & "/")
         listener.Start()
-        Console.WriteLine("Serving {0} on http://127.0.0.1:{1}{2}/Example.aspx", appDir, port, VirtualDirectory)
+        Console.WriteLine("Serving {0} on http://127.0.0.1:{1}{2}/case/Example.aspx", appDir, port, VirtualDirectory)
         Do
             Dim context As HttpListenerContext = listener.GetContext()
             Dim body As Byte()
@@ -33,7 +33,7 @@ Public Class Host
                 headers(name) = context.Request.Headers(name)
             Next
             Dim url As Uri = context.Request.Url
-            Dim answer As Response = aspNet.Process(context.Request.HttpMethod, url.AbsolutePath.Substring(VirtualDirectory.Length).TrimStart("/"c), url.Query.TrimStart("?"c), headers, body)
+            Dim answer As Response = aspNet.Process(context.Request.HttpMethod, url.AbsolutePath.Substring(VirtualDirectory.Length).TrimStart("/"c), url.Query.TrimStart("?"c), headers, body, port)
             context.Response.StatusCode = answer.Status
             For Each header As KeyValuePair(Of String, String) In answer.Headers
                 If header.Key.Equals("Content-Length", StringComparison.OrdinalIgnoreCase) Then Continue For
@@ -45,8 +45,8 @@ Public Class Host
     End Sub
 
     ''' <summary>Runs one request through ASP.NET, in the application's own domain.</summary>
-    Public Function Process(ByVal verb As String, ByVal page As String, ByVal query As String, ByVal headers As Dictionary(Of String, String), ByVal body As Byte()) As Response
-        Dim request As New ListenerWorkerRequest(verb, page, query, headers, body)
+    Public Function Process(ByVal verb As String, ByVal page As String, ByVal query As String, ByVal headers As Dictionary(Of String, String), ByVal body As Byte(), ByVal port As Integer) As Response
+        Dim request As New ListenerWorkerRequest(verb, page, query, headers, body, port)
         HttpRuntime.ProcessRequest(request)
         request.Done.WaitOne()
         Return request.Answer
@@ -64,26 +64,43 @@ Public Class Response
     Public Body As Byte() = {}
 End Class
 
-''' <summary>A request with its verb, headers and body, whose response is collected into a Response.</summary>
+''' <summary>A request with its verb, headers, body and port, whose response is collected into a Response. The
+''' whole path below the virtual directory names the file, so the files in the application's folders are served.</summary>
 Public Class ListenerWorkerRequest
     Inherits SimpleWorkerRequest
 
     Private ReadOnly verb As String
+    Private ReadOnly page As String
+    Private ReadOnly port As Integer
     Private ReadOnly headers As Dictionary(Of String, String)
     Private ReadOnly body As Byte()
     Private ReadOnly output As New MemoryStream()
     Public ReadOnly Answer As New Response()
     Public ReadOnly Done As New Threading.ManualResetEvent(False)
 
-    Public Sub New(ByVal verb As String, ByVal page As String, ByVal query As String, ByVal headers As Dictionary(Of String, String), ByVal body As Byte())
+    Public Sub New(ByVal verb As String, ByVal page As String, ByVal query As String, ByVal headers As Dictionary(Of String, String), ByVal body As Byte(), ByVal port As Integer)
         MyBase.New(page, query, TextWriter.Null)
         Me.verb = verb
+        Me.page = page
+        Me.port = port
         Me.headers = headers
         Me.body = body
     End Sub
 
     Public Overrides Function GetHttpVerbName() As String
         Return verb
+    End Function
+
+    Public Overrides Function GetFilePath() As String
+        Return GetAppPath().TrimEnd("/"c) & "/" & page
+    End Function
+
+    Public Overrides Function GetPathInfo() As String
+        Return ""
+    End Function
+
+    Public Overrides Function GetLocalPort() As Integer
+        Return port
     End Function
 
     Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
