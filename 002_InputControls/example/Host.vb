@@ -95,6 +95,10 @@ Public Class ListenerWorkerRequest
         Return GetAppPath().TrimEnd("/"c) & "/" & page
     End Function
 
+    Public Overrides Function GetRawUrl() As String
+        Return GetFilePath() & If(GetQueryString() = "", "", "?" & GetQueryString())
+    End Function
+
     Public Overrides Function GetPathInfo() As String
         Return ""
     End Function
