@@ -247,11 +247,11 @@ Public Class CheckBoxInputControl : Inherits Webcontrol : Implements IInputContr
     'WILL NOT USE, BUT MAY WITH POSTBACK
     Public Property Checked() As Boolean
         Get
-            ' Unlike the shared properties, this does not call EnsureChildControls, so
-            ' CreateChildControls must already have run.
+            EnsureChildControls()
             Return chkValue.Checked
         End Get
         Set(ByVal value As Boolean)
+            EnsureChildControls()
             chkValue.Checked = value
         End Set
     End Property
@@ -322,14 +322,13 @@ Public Class CheckBoxInputControl : Inherits Webcontrol : Implements IInputContr
 
 #Region "Properties specific to CheckBox"
 
-    ''' <summary>
-    ''' Like Checked, this needs the child controls to exist already.
-    ''' </summary>
     Public Property AutoPostBack() As Boolean Implements IInputControl.AutoPostBack
         Get
+            EnsureChildControls()
             Return Me.chkValue.AutoPostBack()
         End Get
         Set(ByVal Value As Boolean)
+            EnsureChildControls()
             Me.chkValue.AutoPostBack = Value
         End Set
     End Property

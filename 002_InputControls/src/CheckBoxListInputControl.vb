@@ -7,7 +7,7 @@ Imports System.Drawing
 ''' A caption beside a CheckBoxList, exposed through IInputControl. Its Value is a comma-separated
 ''' list of the checked items.
 ''' </summary>
-<System.Web.UI.ToolboxData("<{0}:DropDownInputContol runat=server></{0}:DropDownInputContol>"), _
+<System.Web.UI.ToolboxData("<{0}:CheckBoxListInputControl runat=server></{0}:CheckBoxListInputControl>"), _
    System.ComponentModel.DefaultProperty("Text")> _
 Public Class CheckBoxListInputControl : Inherits WebControl : Implements INamingContainer, IInputControl
 
@@ -274,32 +274,37 @@ Public Class CheckBoxListInputControl : Inherits WebControl : Implements INaming
 #Region "WebControl Properties"
 
     ''' <summary>
-    ''' These pass straight through to the inner list without EnsureChildControls, so they need the
-    ''' child controls to exist already.
+    ''' These pass straight through to the inner list, built first if need be.
     ''' </summary>
     Public Property DataSource() As Object Implements IInputControl.DataSource
         Get
+            EnsureChildControls()
             Return chkValueList.DataSource
         End Get
         Set(ByVal value As Object)
+            EnsureChildControls()
             chkValueList.DataSource = value
         End Set
     End Property
 
     Public Property DataValueField() As String Implements IInputControl.DataValueField
         Get
+            EnsureChildControls()
             Return chkValueList.DataValueField
         End Get
         Set(ByVal Value As String)
+            EnsureChildControls()
             chkValueList.DataValueField = Value
         End Set
     End Property
 
     Public Property DataTextField() As String Implements IInputControl.DataTextField
         Get
+            EnsureChildControls()
             Return chkValueList.DataTextField
         End Get
         Set(ByVal Value As String)
+            EnsureChildControls()
             chkValueList.DataTextField = Value
         End Set
     End Property
@@ -351,9 +356,11 @@ Public Class CheckBoxListInputControl : Inherits WebControl : Implements INaming
 
     Public Property AutoPostBack() As Boolean Implements IInputControl.AutoPostBack
         Get
+            EnsureChildControls()
             Return Me.chkValueList.AutoPostBack()
         End Get
         Set(ByVal Value As Boolean)
+            EnsureChildControls()
             Me.chkValueList.AutoPostBack = Value
         End Set
     End Property

@@ -200,13 +200,13 @@ Public Class DateInputControl
         Get
             EnsureChildControls()
 
-            If Not IsNumeric(Me.txtYear.Text) Then Return ""
+            If Not Integer.TryParse(Me.txtYear.Text, Nothing) Then Return ""
 
             ' Index 0 is the "..." placeholder with value "0". While month or day is unchosen,
             ' Value is "" rather than a date.
             If Me.ddlMonth.SelectedIndex <= 0 Or Me.ddlDay.SelectedIndex <= 0 Then Return ""
 
-            ' The year must be at least DateTime.MinValue.Year (1) before CDate runs in
+            ' The year must be at least DateTime.MinValue.Year (1) before DateSerial runs in
             ' CheckLastDayOfMonth. A year of "0" returns "" here.
             If Convert.ToInt32(Me.txtYear.Text) < DateTime.MinValue.Year Then Return ""
 
@@ -229,7 +229,7 @@ Public Class DateInputControl
 
     ''' <summary>
     ''' Reading Value can change the day selection. The month is always above zero and the year is
-    ''' always numeric and at least 1, because Value checks these before calling. Example: month 4,
+    ''' always a whole number and at least 1, because Value checks these before calling. Example: month 4,
     ''' year 2024 gives 4/01/2024, plus one month is 5/1/2024, minus one day is 4/30/2024. So a
     ''' selected 31 becomes 30. February gives 29 in 2024 and 28 in 2023.
     ''' </summary>
@@ -237,7 +237,7 @@ Public Class DateInputControl
         ' if 30 is selected in a 31 day month all is well
         ' if 31 is selected in a 30 day month, set to last day
         ' if 28,29,30 is selected in February, set to last day
-        Dim dateToAdd As Date = CDate(Me.ddlMonth.SelectedValue & "/01/" & Me.txtYear.Text)
+        Dim dateToAdd As Date = DateSerial(CInt(Me.txtYear.Text), CInt(Me.ddlMonth.SelectedValue), 1)
         Dim firstDayNextM As DateTime = DateAdd(DateInterval.Month, 1, dateToAdd)
         Dim lastDayM As DateTime = DateAdd(DateInterval.Day, -1, firstDayNextM)
 
@@ -247,8 +247,8 @@ Public Class DateInputControl
     End Sub
 
     ''' <summary>
-    ''' CDate throws on an empty or unparsable string. The empty Catch then leaves all three parts
-    ''' as they were. A value equal to Date.MinValue clears month, day and year.
+    ''' CDate throws on an empty or unparsable string. The Catch then clears month, day and year,
+    ''' as does a value equal to Date.MinValue.
     ''' </summary>
     Private Sub SetControlsFromValue(ByVal dateValue As String)
         Try
@@ -265,7 +265,9 @@ Public Class DateInputControl
                 Me.txtYear.Text = Year(dateAsDate).ToString
             End If
         Catch ex As Exception
-
+            Me.ddlMonth.SelectedIndex = 0
+            Me.ddlDay.SelectedIndex = 0
+            Me.txtYear.Text = ""
         End Try
     End Sub
 
@@ -325,15 +327,13 @@ Public Class DateInputControl
         Set(ByVal Value As String)
         End Set
     End Property
-    ''' <summary>
-    ''' This reads and writes the child controls directly, so CreateChildControls must already have
-    ''' run.
-    ''' </summary>
     Public Property AutoPostBack() As Boolean Implements InputControls.IInputControl.AutoPostBack
         Get
+            EnsureChildControls()
             Return ddlDay.AutoPostBack
         End Get
         Set(ByVal value As Boolean)
+            EnsureChildControls()
             ddlDay.AutoPostBack = value
             ddlMonth.AutoPostBack = value
             txtYear.AutoPostBack = value

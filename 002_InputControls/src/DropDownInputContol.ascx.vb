@@ -112,6 +112,7 @@ Public Class DropDownInputContol
             Return CStr(Me.ViewState("requiredtext"))
         End Get
         Set(ByVal Value As String)
+            EnsureChildControls()
             Me.ViewState("requiredtext") = Value
             Me.SetTitleLabel()
         End Set
@@ -182,27 +183,33 @@ Public Class DropDownInputContol
     End Function
     Public Property DataSource() As Object Implements IInputControl.DataSource
         Get
+            EnsureChildControls()
             Return ddlValue.DataSource
         End Get
         Set(ByVal value As Object)
+            EnsureChildControls()
             ddlValue.DataSource = value
         End Set
     End Property
 
     Public Property DataValueField() As String Implements IInputControl.DataValueField
         Get
+            EnsureChildControls()
             Return ddlValue.DataValueField
         End Get
         Set(ByVal value As String)
+            EnsureChildControls()
             ddlValue.DataValueField = value
         End Set
     End Property
 
     Public Property DataTextField() As String Implements IInputControl.DataTextField
         Get
+            EnsureChildControls()
             Return ddlValue.DataTextField
         End Get
         Set(ByVal value As String)
+            EnsureChildControls()
             ddlValue.DataTextField = value
         End Set
     End Property
@@ -239,9 +246,11 @@ Public Class DropDownInputContol
     End Property
     Public Property AutoPostBack() As Boolean Implements InputControls.IInputControl.AutoPostBack
         Get
+            EnsureChildControls()
             Return ddlValue.AutoPostBack
         End Get
         Set(ByVal value As Boolean)
+            EnsureChildControls()
             ddlValue.AutoPostBack = value
         End Set
     End Property

@@ -309,7 +309,7 @@ Public Class EditCaseSubNav
             Dim defaultClass As String = "subSecNav"
             Dim defaultHegt As String = "28px;"
             Dim defaultDivider As String = "<div style=""position:relative; left:128px; top:-2px;"">"
-            Dim defaultImg As String = "<img src=""../images/subNavSep.gif""  alt=""Navigation Separator"" style=""position:relative;top:11x;"" />"
+            Dim defaultImg As String = "<img src=""../images/subNavSep.gif""  alt=""Navigation Separator"" style=""position:relative;top:11px;"" />"
             Dim bSmallSubNav As Boolean = False
             If VisibleTabCount > CSS_CLASS_CUTOFF Then
                 defaultClass = "subNavThird"

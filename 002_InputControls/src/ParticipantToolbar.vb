@@ -326,11 +326,10 @@ Public Class ParticipantToolbar : Inherits WebControl
     End Sub
 
     Private Function CurrentPageEquals(ByVal hrefValue As String) As Boolean
-        ' RawUrl keeps any query string, so a page requested with a query never matches its
-        ' item.
-        Dim s As String = HttpContext.Current.Request.RawUrl.ToUpper
+        ' RawUrl keeps any query string, which is cut off before the comparison.
+        Dim s As String = HttpContext.Current.Request.RawUrl.Split("?"c)(0).ToUpper
         'RawUrl = "/CDMWEB/Case/casePersonal.aspx"
-        Dim s2 As String = hrefValue.Replace("~", HttpContext.Current.Request.ApplicationPath).ToUpper
+        Dim s2 As String = hrefValue.Replace("~", HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c)).ToUpper
 
         'hrefValue - "~/case/casePersonal.aspx", application path should be "/CDMWEB/"
         If s2.Equals(s) Then
@@ -363,7 +362,7 @@ Public Class ParticipantToolbar : Inherits WebControl
             End If
 
             If pathName.Length > 1 Then
-                Return HttpContext.Current.Request.ApplicationPath & pathName.Substring(1)
+                Return HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & pathName.Substring(1)
 
             Else
                 Return HttpContext.Current.Request.ApplicationPath

@@ -12,14 +12,14 @@ Partial Public Class PhoneInputControl
 
     ''' <summary>
     ''' Server-side check. A blank number passes unless Required. Once any part has text, all three
-    ''' must be numeric after trimming, at 3, 3 and 4 characters. Example: "555", "12", "3456" fails
+    ''' must be digits after trimming, 3, 3 and 4 of them. Example: "555", "12", "3456" fails
     ''' because the middle part has only 2 characters.
     ''' </summary>
     Public Function Validate() As Boolean
         If Me.Required Or (txtAreaCode.Text.Trim.Length > 0 Or txtPhone_1.Text.Trim.Length > 0 Or txtPhone_2.Text.Trim.Length > 0) Then
-            If (txtAreaCode.Text.Trim.Length = 3 And IsNumeric(txtAreaCode.Text.Trim)) And _
-             (txtPhone_1.Text.Trim.Length = 3 And IsNumeric(txtPhone_1.Text.Trim)) And _
-             (txtPhone_2.Text.Trim.Length = 4 And IsNumeric(txtPhone_2.Text.Trim)) Then
+            If (txtAreaCode.Text.Trim Like "###") And _
+             (txtPhone_1.Text.Trim Like "###") And _
+             (txtPhone_2.Text.Trim Like "####") Then
                 Return True
             Else
                 Return False

@@ -3,7 +3,7 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 
 <DefaultProperty("Text")> _
-<ToolboxData("<{0}:DropDownInputContol runat=server></{0}:DropDownInputContol>")> _
+<ToolboxData("<{0}:RadioButtonListInputControl runat=server></{0}:RadioButtonListInputControl>")> _
 Partial Public Class RadioButtonListInputControl
     Inherits System.Web.UI.WebControls.WebControl
     Implements INamingContainer
@@ -223,31 +223,37 @@ Partial Public Class RadioButtonListInputControl
     End Function
 
     ''' <summary>
-    ''' From here on, members use radValueList without EnsureChildControls, so the child controls
-    ''' must already exist.
+    ''' From here on, members use radValueList; the data members and AutoPostBack build it first if
+    ''' need be.
     ''' </summary>
     Public Property DataSource As Object Implements IInputControl.DataSource
         Get
+            EnsureChildControls()
             Return Me.radValueList.DataSource
         End Get
         Set(value As Object)
+            EnsureChildControls()
             Me.radValueList.DataSource = value
         End Set
     End Property
     Public Property DataValueField As String Implements IInputControl.DataValueField
         Get
+            EnsureChildControls()
             Return Me.radValueList.DataValueField
         End Get
         Set(value As String)
+            EnsureChildControls()
             Me.radValueList.DataValueField = value
         End Set
     End Property
 
     Public Property DataTextField As String Implements IInputControl.DataTextField
         Get
+            EnsureChildControls()
             Return Me.radValueList.DataTextField
         End Get
         Set(value As String)
+            EnsureChildControls()
             Me.radValueList.DataTextField = value
         End Set
     End Property
@@ -257,8 +263,9 @@ Partial Public Class RadioButtonListInputControl
         Try
             Me.radValueList.DataBind()
         Catch ex As ArgumentOutOfRangeException
-            ' eating this error ... because it is thrown by asp.net after binding, but the value is set correctly
-            Me.radValueList.SelectedIndex = 0
+            ' Thrown after binding when the selection set beforehand is not among the new items:
+            ' the list is then left with nothing selected.
+            Me.radValueList.SelectedIndex = -1
         End Try
     End Sub
 
@@ -287,9 +294,11 @@ Partial Public Class RadioButtonListInputControl
 
     Public Property AutoPostBack As Boolean Implements IInputControl.AutoPostBack
         Get
+            EnsureChildControls()
             Return Me.radValueList.AutoPostBack
         End Get
         Set(value As Boolean)
+            EnsureChildControls()
             Me.radValueList.AutoPostBack = value
         End Set
     End Property

@@ -185,8 +185,9 @@ Public Class ReadOnlyInputControl
             EnsureChildControls()
             Me.ViewState.Item("value") = value
             ' Mapping happens only here, so SetItems must be called before Value is set. A later
-            ' SetItems does not relabel the value.
-            lblValue.Text = GetDisplayTextFrom(value)
+            ' SetItems does not relabel the value. The label writes its text as it stands, so the
+            ' text is HTML-encoded here.
+            lblValue.Text = System.Web.HttpUtility.HtmlEncode(GetDisplayTextFrom(value))
         End Set
     End Property
 
@@ -297,11 +298,12 @@ Public Class ReadOnlyInputControl
 
     ''' <summary>
     ''' With a table present, a value missing from it maps to Nothing, so the label shows nothing.
+    ''' A value of Nothing is shown as nothing, table or not.
     ''' </summary>
     Private Function GetDisplayTextFrom(ByVal newValue As String) As String
         Dim result As String
 
-        If Me.HashTableItems Is Nothing Then
+        If Me.HashTableItems Is Nothing OrElse newValue Is Nothing Then
             Return newValue
         Else
             result = CStr(Me.HashTableItems.Item(newValue))
@@ -310,12 +312,12 @@ Public Class ReadOnlyInputControl
     End Function
 
     ''' <summary>
-    ''' The mapped label text, not Value. lblValue must already exist, since EnsureChildControls is
-    ''' not called.
+    ''' The mapped label text, decoded, not Value. lblValue must already exist, since
+    ''' EnsureChildControls is not called.
     ''' </summary>
     Public ReadOnly Property DisplayText As String Implements IInputControl.DisplayText
         Get
-            Return Me.lblValue.Text
+            Return System.Web.HttpUtility.HtmlDecode(Me.lblValue.Text)
         End Get
     End Property
 End Class

@@ -29,14 +29,13 @@ Public Class SSNInputControl
 
     ''' <summary>
     ''' Server-side check. A blank optional field passes. Once anything is typed, or the field
-    ''' is required, each trimmed part must have exactly its full length (3, 2, 4) and be
-    ''' numeric. "123", "45", "6789" passes; "123", "4", "6789" fails.
+    ''' is required, each trimmed part must be exactly its full length (3, 2, 4) of digits. "123", "45", "6789" passes; "123", "4", "6789" fails.
     ''' </summary>
     Public Function Validate() As Boolean
 
         If Required Or (txtSSN_1.Text.Trim.Length > 0 Or txtSSN_2.Text.Trim.Length > 0 Or txtSSN_3.Text.Trim.Length > 0) Then
 
-            If txtSSN_1.Text.Trim.Length = 3 And IsNumeric(txtSSN_1.Text.Trim) And (txtSSN_2.Text.Trim.Length = 2 And IsNumeric(txtSSN_2.Text.Trim)) And (txtSSN_3.Text.Trim.Length = 4 And IsNumeric(txtSSN_3.Text.Trim)) Then
+            If txtSSN_1.Text.Trim Like "###" And (txtSSN_2.Text.Trim Like "##") And (txtSSN_3.Text.Trim Like "####") Then
                 Return True
             Else
 

@@ -98,7 +98,7 @@ Public Class ScrollingGridView
             output.Write(String.Format(tableStart, CssClass, "", CellSpacing.ToString, CellPadding.ToString, HorizontalAlign.ToString, GetColor(BorderColor), GetWidthString, GetFixedLayoutHTML(False)))
 
         End If
-        output.Write(String.Format("<tr class=""{0}"" valign=""{1}"" style=""background-color:{2};border-color:{3};{4}""  >", HeaderRow.CssClass, "top", HeaderRow.BackColor, GetColorString(HeaderRow.BorderColor), GetHeaderHeightString))
+        output.Write(String.Format("<tr class=""{0}"" valign=""{1}"" style=""background-color:{2};border-color:{3};{4}""  >", HeaderRow.CssClass, "top", GetColor(HeaderRow.BackColor), GetColorString(HeaderRow.BorderColor), GetHeaderHeightString))
 
         ' Only the first Columns.Count header cells are rendered.
         For i As Integer = 0 To Columns.Count - 1
@@ -143,9 +143,8 @@ Public Class ScrollingGridView
     End Sub
 
     Private Function GetColorString(ByVal clr As [Color]) As String
-        ' Expects Color.Name to be eight hex digits with alpha first, e.g. "ff777777" gives
-        ' "#777777".
-        Return "#" & clr.Name.Substring(2).ToUpper()
+        ' An HTML colour, e.g. "#777777" or "Red"; an unset colour gives "".
+        Return ColorTranslator.ToHtml(clr)
     End Function
 
     Private Sub RenderBody(ByVal output As System.Web.UI.HtmlTextWriter)

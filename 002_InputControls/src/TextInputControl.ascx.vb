@@ -247,15 +247,13 @@ Public Class TextInputControl
         End Set
     End Property
 
-    ''' <summary>
-    ''' Reads txtValue without EnsureChildControls, so both accessors need the child controls to
-    ''' exist already.
-    ''' </summary>
     Public Property AutoPostBack() As Boolean Implements IInputControl.AutoPostBack
         Get
+            EnsureChildControls()
             Return txtValue.AutoPostBack
         End Get
         Set(value As Boolean)
+            EnsureChildControls()
             txtValue.AutoPostBack = value
         End Set
     End Property

@@ -134,6 +134,7 @@ Public Class ValidationErrorSummary
         End If
 
         iconImage.ImageUrl = ImageURL
+        If iconImage.ImageUrl <> "" Then iconImage.RenderControl(writer)
 
         writer.Write("<dl><dt class='userAlertDT'>")
         messageLabel.CssClass = "userAlert"

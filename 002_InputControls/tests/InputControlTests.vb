@@ -74,6 +74,34 @@ Public Class InputControlTests
         Assert.Contains("[list=1,2]", html)
     End Sub
 
+    Private Shared Sub EarlySettings(ByVal page As ScenarioPage)
+        ' As markup sets them: on the new control, before it is added to the page and built.
+        Dim check As New CheckBoxInputControl With {.ID = "check", .AutoPostBack = True, .Checked = True}
+        Dim drop As New DropDownInputContol With {.ID = "drop", .RequiredText = " (req)", .Required = True, .Title = "Fruit", .AutoPostBack = True}
+        Dim list As New CheckBoxListInputControl With {.ID = "list", .AutoPostBack = True}
+        Dim radio As New RadioButtonListInputControl With {.ID = "radio", .AutoPostBack = True}
+        For Each field As IInputControl In {drop, list, radio}
+            Bind(field)
+        Next
+        Dim text As New TextInputControl With {.ID = "text", .AutoPostBack = True}
+        Dim [date] As New DateInputControl With {.ID = "date", .AutoPostBack = True}
+        For Each field As Control In {check, drop, list, radio, text, [date]}
+            page.Form.Controls.Add(field)
+            AddHandler page.LoadComplete, Sub() page.Report(field.ID, DirectCast(field, IInputControl).Value)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SettingsMadeBeforeTheControlIsBuiltTakeEffect()
+        Dim html As String = PageHost.Render(AddressOf EarlySettings)
+        For Each name As String In {"check\$chk", "drop\$ddl", "list\$chklist\$1", "radio\$radList", "text\$inpt", "date\$ddlDay"}
+            Assert.Matches("<(input|select)[^>]*(name=""" & name & """[^>]*__doPostBack|__doPostBack[^>]*name=""" & name & """)", html)
+        Next
+        Assert.Contains("[check=True]", html)
+        Assert.Contains(">Fruit (req):<", html)
+        Assert.Contains("[drop=0]", html)
+    End Sub
+
     Private Shared Sub ListsMatchByValueOrText(ByVal page As ScenarioPage)
         Dim drop As DropDownInputContol = Add(Of DropDownInputContol)(page, "drop")
         drop.Title = "Fruit"
@@ -122,10 +150,13 @@ Public Class InputControlTests
     End Sub
 
     Private Shared Sub Dates(ByVal page As ScenarioPage)
-        For Each id As String In {"leap", "feb", "april", "noDay", "noMonth"}
+        For Each id As String In {"leap", "feb", "april", "noDay", "noMonth", "decimalYear"}
             Add(Of DateInputControl)(page, id).Title = "Date"
         Next
         Add(Of DateInputControl)(page, "given").Value = "4/1/2024"
+        Dim cleared As DateInputControl = Add(Of DateInputControl)(page, "cleared")
+        cleared.Value = "4/1/2024"
+        cleared.Value = ""
     End Sub
 
     <Fact>
@@ -135,13 +166,16 @@ Public Class InputControlTests
             "&feb$ddlMonth=2&feb$ddlDay=30&feb$txtYear=2023" &
             "&april$ddlMonth=4&april$ddlDay=30&april$txtYear=2023" &
             "&noDay$ddlMonth=4&noDay$ddlDay=0&noDay$txtYear=2023" &
-            "&noMonth$ddlMonth=0&noMonth$ddlDay=5&noMonth$txtYear=2023")
+            "&noMonth$ddlMonth=0&noMonth$ddlDay=5&noMonth$txtYear=2023" &
+            "&decimalYear$ddlMonth=4&decimalYear$ddlDay=5&decimalYear$txtYear=20.5")
         Assert.Contains("[leap=2/29/2024]", html)
         Assert.Contains("[feb=2/28/2023]", html)
         Assert.Contains("[april=4/30/2023]", html)
         Assert.Contains("[noDay=]", html)
         Assert.Contains("[noMonth=]", html)
         Assert.Contains("[given=4/1/2024]", html)
+        Assert.Contains("[decimalYear=]", html)
+        Assert.Contains("[cleared=]", html)
         Assert.Matches("<option selected=""selected"" value=""28"">", html)
     End Sub
 
@@ -193,6 +227,10 @@ Public Class InputControlTests
             shown.Value = code
         Next
         Add(Of ReadOnlyInputControl)(page, "plain").Value = "As typed"
+        Add(Of ReadOnlyInputControl)(page, "markup").Value = "<b>Tom & Jerry</b>"
+        Dim unset As ReadOnlyInputControl = Add(Of ReadOnlyInputControl)(page, "unset")
+        unset.SetItems(items)
+        unset.Value = Nothing
     End Sub
 
     <Fact>
@@ -201,6 +239,8 @@ Public Class InputControlTests
         Assert.Contains(">None Selected<", html)
         Assert.Contains(">Apple<", html)
         Assert.Contains(">As typed<", html)
+        Assert.Contains(">&lt;b&gt;Tom &amp; Jerry&lt;/b&gt;<", html)
+        Assert.Contains("[unset=]", html)
         Assert.Contains("Fruit:", html)
     End Sub
 

@@ -20,6 +20,9 @@ Public Class NavigationControlTests
         cleared.Message = "Saved."
         cleared.SetSingleError("Gone.")
         cleared.ClearErrors()
+        ' As markup sets them: before the summary is added to the page.
+        Dim early As New ValidationErrorSummary With {.Message = "Set in markup.", .ImageURL = "images/alert.png", .ImageWidth = Unit.Pixel(16)}
+        page.Form.Controls.Add(early)
     End Sub
 
     <Fact>
@@ -30,6 +33,7 @@ Public Class NavigationControlTests
         Assert.Matches("<table width='300px'.*>One problem.</span></dt><dd class='userAlertDD'><span class=""userAlertDD"">Date is invalid.</span></dd></dl>", html)
         Assert.Matches(">Saved.</span></dt></dl>", html)
         Assert.DoesNotContain("Gone.", html)
+        Assert.Matches("<img src=""images/alert.png""[^>]*width:16px;[^>]*/><dl><dt class='userAlertDT'><span class=""userAlert"">Set in markup.</span>", html)
     End Sub
 
     Private Class Row
@@ -44,7 +48,8 @@ Public Class NavigationControlTests
         grid.AllowSorting = True
         grid.StatusText = "2 people"
         grid.BorderColor = Drawing.Color.FromArgb(&H77, &H77, &H77)
-        grid.HeaderStyle.BorderColor = Drawing.Color.FromArgb(&H33, &H33, &H33)
+        grid.HeaderStyle.BorderColor = Drawing.Color.Gray
+        grid.HeaderStyle.BackColor = Drawing.Color.FromArgb(&HC4, &HCA, &HD6)
         Dim name As New BoundField With {.DataField = "Name", .HeaderText = "Name", .SortExpression = "Name"}
         name.HeaderStyle.Width = Unit.Pixel(100)
         name.ItemStyle.Width = Unit.Pixel(100)
@@ -62,7 +67,7 @@ Public Class NavigationControlTests
     Public Sub ScrollingGridViewWritesHeaderScrollingBodyAndFooter()
         Dim html As String = PageHost.Render(AddressOf Grid, "__EVENTTARGET=&people_hidden=120")
         Assert.Matches("<table class="""" summary="""" cellspacing=""0"" cellpadding=""-1"" align=""NotSet"" rules=""cols"" border=""1"" style=""border-color:#777777;border-style:Solid;border-collapse:collapse;"" id=""people"">", html)
-        Assert.Matches("<tr class="""" valign=""top"" style=""background-color:Color \[Empty\];border-color:#333333;""  ><th[^>]*><a[^>]*>Name <img src=""http://[^""]*/app/images/1x1.gif"" ALT=""sort column"" border=""0""></a></th><th[^>]*>City</th>", html)
+        Assert.Matches("<tr class="""" valign=""top"" style=""background-color:#C4CAD6;border-color:Gray;""  ><th[^>]*><a[^>]*>Name <img src=""http://[^""]*/app/images/1x1.gif"" ALT=""sort column"" border=""0""></a></th><th[^>]*>City</th>", html)
         Assert.Contains("<tfoot><tr><td colspan=""2"" align=""right"" class=""statusLabel"">2 people</td></tr></tfoot>", html)
         Assert.Contains("<div id=""people_div"" style=""height:200px;  overflow:auto;""  onscroll=""javascript:setHiddenFromScroll('people_hidden','people_div');"">", html)
         Assert.Contains("<th class=""adminHiddenColumnStyle"" style=""width:150px; height:0px;""><div style=""height:0px; overflow:hidden;"">City</div></th>", html)
@@ -151,6 +156,13 @@ Public Class NavigationControlTests
         Assert.Matches("src=""/app/images/64home.png""[^>]*>.*Logout</a></td></tr></table>", html)
         Assert.Contains("<a href=""/app/ChangePassword.aspx""", html)
         Assert.Contains("<img src=""/PRIVERIOWeb/images/64home.png""", html)
+    End Sub
+
+    <Fact>
+    Public Sub ParticipantToolbarAtTheSiteRootLinksFromTheRootAndFindsItsPage()
+        Dim html As String = PageHost.Render(AddressOf Toolbars, page:="Home.aspx", appPath:="/")
+        Assert.Contains("<img src=""/images/64home.png""", html)
+        Assert.Contains("<a href=""/ChangePassword.aspx""", html)
     End Sub
 
 End Class

@@ -43,7 +43,7 @@ End Class
 Public Class PageHost
     Inherits MarshalByRefObject
 
-    Private Shared host As PageHost
+    Private Shared ReadOnly hosts As New Dictionary(Of String, PageHost)
     Private Shared ReadOnly gate As New Object
 
     Public Function Process(ByVal scenario As Action(Of ScenarioPage), ByVal page As String, ByVal query As String) As String
@@ -56,12 +56,13 @@ Public Class PageHost
 
     ''' <summary>
     ''' Serves one request for the page that scenario builds; a query that names __EVENTTARGET is a
-    ''' postback whose posted values are the query's. Every .aspx page is served this way.
+    ''' postback whose posted values are the query's. Every .aspx page is served this way, by an
+    ''' application under appPath.
     ''' </summary>
-    Public Shared Function Render(ByVal scenario As Action(Of ScenarioPage), Optional ByVal query As String = "", Optional ByVal page As String = "scenario.aspx") As String
+    Public Shared Function Render(ByVal scenario As Action(Of ScenarioPage), Optional ByVal query As String = "", Optional ByVal page As String = "scenario.aspx", Optional ByVal appPath As String = "/app") As String
         SyncLock gate
-            If host Is Nothing Then
-                Dim appDir As String = Path.Combine(Path.GetTempPath(), "inputcontrols-tests-" & Diagnostics.Process.GetCurrentProcess().Id)
+            If Not hosts.ContainsKey(appPath) Then
+                Dim appDir As String = Path.Combine(Path.GetTempPath(), "inputcontrols-tests-" & Diagnostics.Process.GetCurrentProcess().Id & appPath.Replace("/", "-"))
                 Directory.CreateDirectory(Path.Combine(appDir, "bin"))
                 For Each dll As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll")
                     File.Copy(dll, Path.Combine(appDir, "bin", Path.GetFileName(dll)), True)
@@ -72,9 +73,9 @@ Public Class PageHost
                     "<pages enableEventValidation=""false"" enableViewStateMac=""false""/>" &
                     "<httpHandlers><add verb=""*"" path=""*.aspx"" type=""InputControls.Tests.ScenarioPage, InputControls.Tests""/></httpHandlers>" &
                     "</system.web></configuration>")
-                host = CType(ApplicationHost.CreateApplicationHost(GetType(PageHost), "/app", appDir), PageHost)
+                hosts(appPath) = CType(ApplicationHost.CreateApplicationHost(GetType(PageHost), appPath, appDir), PageHost)
             End If
-            Return host.Process(scenario, page, query)
+            Return hosts(appPath).Process(scenario, page, query)
         End SyncLock
     End Function
 End Class
