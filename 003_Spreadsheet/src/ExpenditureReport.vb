@@ -460,42 +460,47 @@ Public Class ExpenditureReport
             xlApp.Excel.DefaultVersion = ExcelVersion.Excel97to2003
         End If
         Dim xlBook As IWorkbook = xlApp.Excel.Workbooks.Open(ExpenditureReportFilename)
+        Try
 
-        Dim xlSheet As IWorksheet = xlBook.Worksheets(0)
-        Dim currentRow As Integer
-        Dim header As New SpendingPlanHeader(xlSheet)
-        Dim budgetId As Integer = header.BudgetId
-        Dim participantId As Integer = header.ParticipantId
-        Dim spendingPlanid As Integer = header.SpendingPlanId
-        Dim participant As Participant = Priverio.DataCore.Entities.Participant.Retrieve(participantId)
-        Dim budget As Budget = Budget.Retrieve(budgetId)
-        If participantId <> inputParticipantId Then
-            Dim msg As String = "The Expenditure spreadsheet file is for a participant named " + participant.FullName + ".  You are currently working with " + DirectCast(Priverio.DataCore.Entities.Participant.Retrieve(inputParticipantId), Priverio.DataCore.Entities.Participant).FullName + ".  Upload has been canceled."
-            Throw New Exception(msg)
-        End If
-
-        'validate if data is availble in spread sheet to upload or not,if the cell name value is not match	Expenditure report with	txtExpenditureFile 
-        Dim summarystr As String = xlSheet.Names("TotalAmount").RefersToRange.DisplayText
-        If Not IsNumeric(summarystr) Then
-            Return "This report does not have any data."
-        End If
-
-        currentRow = header.LastHeaderRow
-        Dim categories As List(Of LuAdminBudgetCategory) = LuAdminBudgetCategory.ListForSpendingPlan
-        Dim lastColumn As Integer
-        ExpenditureReportItem.RemoveByID(spendingPlanid)
-        For i As Integer = 0 To categories.Count - 1
-            currentRow = ReadCategory(xlSheet, currentRow, lastColumn, categories(i), spendingPlanid, loginName, currentDate, bValidateItemAndServiceCode)
-            If currentRow = 0 Then
-                RemovePartialExpenditureReport(spendingPlanid)
-                Return "Invalid Service/Item Code(s)"
+            Dim xlSheet As IWorksheet = xlBook.Worksheets(0)
+            Dim currentRow As Integer
+            Dim header As New SpendingPlanHeader(xlSheet)
+            Dim budgetId As Integer = header.BudgetId
+            Dim participantId As Integer = header.ParticipantId
+            Dim spendingPlanid As Integer = header.SpendingPlanId
+            Dim participant As Participant = Priverio.DataCore.Entities.Participant.Retrieve(participantId)
+            Dim budget As Budget = Budget.Retrieve(budgetId)
+            If participantId <> inputParticipantId Then
+                Dim msg As String = "The Expenditure spreadsheet file is for a participant named " + participant.FullName + ".  You are currently working with " + DirectCast(Priverio.DataCore.Entities.Participant.Retrieve(inputParticipantId), Priverio.DataCore.Entities.Participant).FullName + ".  Upload has been canceled."
+                Throw New Exception(msg)
             End If
-        Next
 
-        'Clean incomplete Items Based on Date of Service
-        ExpenditureReportItem.CleanUpIncompleteItems(spendingPlanid)
+            'validate if data is availble in spread sheet to upload or not,if the cell name value is not match	Expenditure report with	txtExpenditureFile 
+            Dim summarystr As String = xlSheet.Names("TotalAmount").RefersToRange.DisplayText
+            If Not IsNumeric(summarystr) Then
+                Return "This report does not have any data."
+            End If
 
-        Return spendingPlanid.ToString
+            currentRow = header.LastHeaderRow
+            Dim categories As List(Of LuAdminBudgetCategory) = LuAdminBudgetCategory.ListForSpendingPlan
+            Dim lastColumn As Integer
+            ExpenditureReportItem.RemoveByID(spendingPlanid)
+            For i As Integer = 0 To categories.Count - 1
+                currentRow = ReadCategory(xlSheet, currentRow, lastColumn, categories(i), spendingPlanid, loginName, currentDate, bValidateItemAndServiceCode)
+                If currentRow = 0 Then
+                    RemovePartialExpenditureReport(spendingPlanid)
+                    Return "Invalid Service/Item Code(s)"
+                End If
+            Next
+
+            'Clean incomplete Items Based on Date of Service
+            ExpenditureReportItem.CleanUpIncompleteItems(spendingPlanid)
+
+            Return spendingPlanid.ToString
+        Finally
+            xlBook.Close()
+            xlApp.Dispose()
+        End Try
     End Function
 
     ''' <summary>

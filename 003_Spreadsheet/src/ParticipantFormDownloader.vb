@@ -51,10 +51,12 @@ Public Class ParticipantFormDownloader
 
         'now save to a location that we*ll passit to download later
         Dim x As String = blankParticipantForm.Substring(0, blankParticipantForm.LastIndexOf("\"))
-        ' "Smith, John" becomes "ParticipantForm_SmithJohn.xls". Participants with the same
-        ' full name get the same file name, so a later save replaces the earlier file.
-        Dim filePath As String = x & "\" & "ParticipantForm_" & downloadparticipant.FullName.Replace(",", "").Replace(" ", "") & ".xls"
+        ' "Smith, John" with id 7 becomes "ParticipantForm_SmithJohn_7.xls". The id keeps apart
+        ' the files of participants with the same full name.
+        Dim filePath As String = x & "\" & "ParticipantForm_" & downloadparticipant.FullName.Replace(",", "").Replace(" ", "") & "_" & participantId & ".xls"
         workbook.SaveAs(filePath)
+        workbook.Close()
+        excelEngine.Dispose()
 
         Return filePath
 

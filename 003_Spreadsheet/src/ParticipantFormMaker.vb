@@ -287,7 +287,8 @@ Public Class ParticipantFormMaker
                             dropDownStart = dropDownStart + 1
                             dropDowns.Add(specialFieldList(i).FieldName, 1)
                         End If
-                        SetValidation(sht.Range(row + startRow, col), specialFieldList(i).FieldName, specialFieldList(i).FieldName)
+                        ' A field whose list is empty has no name, and its cells stay free text.
+                        If Not sht.Names(specialFieldList(i).FieldName) Is Nothing Then SetValidation(sht.Range(row + startRow, col), specialFieldList(i).FieldName, specialFieldList(i).FieldName)
                     End If
                 End If
 
@@ -473,7 +474,7 @@ Public Class ParticipantFormMaker
     End Sub
     ''' <summary>
     ''' Like CreateDropDown but attaches no validation. Callers apply SetValidation to the cells
-    ''' afterwards by the same name.
+    ''' afterwards by the same name. Like CreateDropDown, an empty list creates no name.
     ''' </summary>
     Private Sub CreateDropDownUnattached(ByVal sht As IWorksheet, ByVal col As Integer, ByVal dropdownRangeName As String, ByVal itemList As ArrayList)
 
@@ -486,8 +487,10 @@ Public Class ParticipantFormMaker
 
         Next
 
-        Dim myRange As IRange = sht.Range(rowStart, col, rowStart + itemList.Count - 1, col)
-        sht.Names.Add(dropdownRangeName, myRange)
+        If itemList.Count > 0 Then
+            Dim myRange As IRange = sht.Range(rowStart, col, rowStart + itemList.Count - 1, col)
+            sht.Names.Add(dropdownRangeName, myRange)
+        End If
 
     End Sub
     Private Sub CreateProgramInfoSheet(ByVal book As IWorkbook, ByVal programSheet As IWorksheet)

@@ -63,6 +63,7 @@ Public Class ParticipantFormUploader
         PopulateMedicalInfo(medicalSheet, newParticipant.Physicians)
 
         workbook.Close()
+        excelEngine.Dispose()
 
         Return newParticipant
     End Function
@@ -277,11 +278,11 @@ Public Class ParticipantFormUploader
 
     ''' <summary>
     ''' Left-pads with zeros to ten characters, e.g. "5551234" becomes "0005551234". Values of ten
-    ''' or more characters pass through unchanged, and an empty string becomes "0000000000".
+    ''' or more characters pass through unchanged, and an empty string stays empty.
     ''' </summary>
     Private Function PhoneFormat(ByVal phoneNumber As String) As String
         Dim result As String = phoneNumber
-        If Len(phoneNumber) < 10 Then
+        If Len(phoneNumber) > 0 And Len(phoneNumber) < 10 Then
             Dim l As String = 10 - Len(phoneNumber)
             For i As Integer = 1 To CInt(l)
                 result = "0" & result

@@ -875,142 +875,147 @@ Public Class SpendingPlan
         End If
 
         book1 = excelEngine1.Excel.Workbooks.Open(spendingPlanFilename)
-        sheet1 = book1.Worksheets(0)
-        sph = New SpendingPlanHeader(sheet1)
-        ' Date errors throw rather than return a message string.
-        If Not sph.DatesValid() Then Throw New Exception(sph.DatesErrorMessage)
-        budgetIdFromSpendingPlan = sph.BudgetId 'Should be non zero.
-        participantIDFromSpendingPlan = sph.ParticipantId
-        participant = Participant.Retrieve(participantIDFromSpendingPlan)
-        If participantIDFromSpendingPlan <> inputParticipantId Then
-            participant2 = Participant.Retrieve(inputParticipantId)
+        Try
+            sheet1 = book1.Worksheets(0)
+            sph = New SpendingPlanHeader(sheet1)
+            ' Date errors throw rather than return a message string.
+            If Not sph.DatesValid() Then Throw New Exception(sph.DatesErrorMessage)
+            budgetIdFromSpendingPlan = sph.BudgetId 'Should be non zero.
+            participantIDFromSpendingPlan = sph.ParticipantId
+            participant = Participant.Retrieve(participantIDFromSpendingPlan)
+            If participantIDFromSpendingPlan <> inputParticipantId Then
+                participant2 = Participant.Retrieve(inputParticipantId)
 
-            msg = "The Spending plan spreadsheet file is for a participant named " & participant.FullName() & ".  You are currently working with " & participant2.FullName() & ".  Upload has been canceled."
-            Throw New Exception(msg)
-        End If
-        ' A zero budget id means the workbook came from a blank template. InsertBudget only
-        ' builds the budget; it is saved further down.
-        If budgetIdFromSpendingPlan = 0 Then
-            budget = InsertBudget(sph, logonId)
-            msg1 = String.Format(".  PLEASE NOTE: Budget Amount of {0} will be associated with all spending plan versions.", sph.BudgetAmount.ToString)
-        Else
-            budget = Priverio.DataCore.Budget.Budget.Retrieve(budgetIdFromSpendingPlan)
-            If budget.ParticipantId <> inputParticipantId Then
-                msg = "The budget in the Spending plan spreadsheet file does not belong to " & participant.FullName() & ".  Upload has been canceled."
+                msg = "The Spending plan spreadsheet file is for a participant named " & participant.FullName() & ".  You are currently working with " & participant2.FullName() & ".  Upload has been canceled."
                 Throw New Exception(msg)
             End If
-            ' The new amount is saved here, before the date check below. It stays changed even
-            ' when the upload then returns for confirmation or with an error.
-            If sph.BudgetAmount <> budget.BudgetAmount And sph.IsBudgetEditable Then
-                bIsBudgetChanged = True
-                msg1 = String.Format(".  PLEASE NOTE: Budget Amount will be modified from {0} to {1} for all spending plan versions.", budget.BudgetAmount.ToString, sph.BudgetAmount.ToString)
-                budget.BudgetAmount = sph.BudgetAmount
-                budget.Persist()
-            End If
-        End If
-        ' "TotalAmount" is the name WriteSummarySection gives the total cell. A workbook
-        ' without a numeric total there is treated as empty.
-        Dim tmpmsg1 = sheet1.Names("TotalAmount").RefersToRange.DisplayText
-        If Not IsNumeric(tmpmsg1) Then
-            tmpmsg = "This report does not have any data."
-            Return tmpmsg
-        End If
-        ' returnSpendingPlan must be supplied by the caller. Its fields are overwritten and it
-        ' is handed back with the new version.
-        sPlan = returnSpendingPlan
-        sPlan.SpendingPlanStatusId = 25001
-        sPlan.DateCreated = Date.Now()
-        sPlan.DateModified = Date.Now()
-        sPlan.CreatedBy = logonId
-        sPlan.LastModified = logonId
-        sPlan.StartDate = sph.SpendingPlanStartDate
-        sPlan.EndDate = sph.SpendingPlanEndDate
-
-        check_dates_valid = sPlan.CheckDatesValid(participantIDFromSpendingPlan, msg, idx)
-        sPlan.Version = CInt(idx)
-        returnSpendingPlan = sPlan
-
-        ' Only an unconfirmed NeedsUserConfirmation, ErrorMessage and Warning stop here. Valid
-        ' and Invalid both go on to save. Callers tell results apart by the "Confirm: " and
-        ' "Error: " prefixes.
-        Select Case check_dates_valid
-            Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.Valid
-            Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.Invalid
-            Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.NeedsUserConfirmation
-                ' The caller is expected to show the message and call again with
-                ' bAlreadyConfirmed set to True.
-                If Not bAlreadyConfirmed Then
-                    If bIsBudgetChanged Then
-                        msg = msg & "  " & msg1
-                    End If
-                    Dim msg2 As String = "Confirm: " & msg
-                    Return msg2
-                End If
-            Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.ErrorMessage
-                Dim msg2 As String = "Error: " & msg
-                Return msg2
-            Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.Warning
-                Dim msg2 As String = "Error: " & msg
-                Return msg2
-        End Select
-
-        ' Reading starts one row above where writing started. Each ReadCategory offset (+3,
-        ' +5) is one more than the matching write offset (+2, +4), and each call returns one
-        ' row less than the writer returned. Both layouts must change together.
-        lastRow = sph.LastHeaderRow - 1
-
-        bWasBudgetCreated = False
-        Try
+            ' A zero budget id means the workbook came from a blank template. InsertBudget only
+            ' builds the budget; it is saved further down.
             If budgetIdFromSpendingPlan = 0 Then
-                budgetdatemodified_before_create = budget.DateModified
-                budget.Persist(True)
-                budgetdatemodified_after_create = budget.DateModified
-                ' The flag is set only when Persist(True) leaves DateModified unchanged. It
-                ' decides whether RemovePartialSpendingPlan also deletes the budget.
-                If budgetdatemodified_before_create.Equals(budgetdatemodified_after_create) Then
-                    bWasBudgetCreated = True
+                budget = InsertBudget(sph, logonId)
+                msg1 = String.Format(".  PLEASE NOTE: Budget Amount of {0} will be associated with all spending plan versions.", sph.BudgetAmount.ToString)
+            Else
+                budget = Priverio.DataCore.Budget.Budget.Retrieve(budgetIdFromSpendingPlan)
+                If budget.ParticipantId <> inputParticipantId Then
+                    msg = "The budget in the Spending plan spreadsheet file does not belong to " & participant.FullName() & ".  Upload has been canceled."
+                    Throw New Exception(msg)
                 End If
+                ' The new amount is saved only once the plan has been read, so it stays as it was when
+                ' the upload returns for confirmation or with an error.
+                If sph.BudgetAmount <> budget.BudgetAmount And sph.IsBudgetEditable Then
+                    bIsBudgetChanged = True
+                    msg1 = String.Format(".  PLEASE NOTE: Budget Amount will be modified from {0} to {1} for all spending plan versions.", budget.BudgetAmount.ToString, sph.BudgetAmount.ToString)
+                    budget.BudgetAmount = sph.BudgetAmount
+                End If
+            End If
+            ' "TotalAmount" is the name WriteSummarySection gives the total cell. A workbook
+            ' without a numeric total there is treated as empty.
+            Dim tmpmsg1 = sheet1.Names("TotalAmount").RefersToRange.DisplayText
+            If Not IsNumeric(tmpmsg1) Then
+                tmpmsg = "This report does not have any data."
+                Return tmpmsg
+            End If
+            ' returnSpendingPlan must be supplied by the caller. Its fields are overwritten and it
+            ' is handed back with the new version.
+            sPlan = returnSpendingPlan
+            sPlan.SpendingPlanStatusId = 25001
+            sPlan.DateCreated = Date.Now()
+            sPlan.DateModified = Date.Now()
+            sPlan.CreatedBy = logonId
+            sPlan.LastModified = logonId
+            sPlan.StartDate = sph.SpendingPlanStartDate
+            sPlan.EndDate = sph.SpendingPlanEndDate
 
-                If Not String.IsNullOrEmpty(budget.ErrorMessage) Then
-                    msg = "Error creating budget: " & budget.ErrorMessage
+            check_dates_valid = sPlan.CheckDatesValid(participantIDFromSpendingPlan, msg, idx)
+            sPlan.Version = CInt(idx)
+            returnSpendingPlan = sPlan
+
+            ' Only an unconfirmed NeedsUserConfirmation, ErrorMessage and Warning stop here. Valid
+            ' and Invalid both go on to save. Callers tell results apart by the "Confirm: " and
+            ' "Error: " prefixes.
+            Select Case check_dates_valid
+                Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.Valid
+                Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.Invalid
+                Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.NeedsUserConfirmation
+                    ' The caller is expected to show the message and call again with
+                    ' bAlreadyConfirmed set to True.
+                    If Not bAlreadyConfirmed Then
+                        If bIsBudgetChanged Then
+                            msg = msg & "  " & msg1
+                        End If
+                        Dim msg2 As String = "Confirm: " & msg
+                        Return msg2
+                    End If
+                Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.ErrorMessage
+                    Dim msg2 As String = "Error: " & msg
+                    Return msg2
+                Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.Warning
+                    Dim msg2 As String = "Error: " & msg
+                    Return msg2
+            End Select
+
+            ' Reading starts one row above where writing started. Each ReadCategory offset (+3,
+            ' +5) is one more than the matching write offset (+2, +4), and each call returns one
+            ' row less than the writer returned. Both layouts must change together.
+            lastRow = sph.LastHeaderRow - 1
+
+            bWasBudgetCreated = False
+            Try
+                If budgetIdFromSpendingPlan = 0 Then
+                    budgetdatemodified_before_create = budget.DateModified
+                    budget.Persist(True)
+                    budgetdatemodified_after_create = budget.DateModified
+                    ' The flag is set only when Persist(True) leaves DateModified unchanged. It
+                    ' decides whether RemovePartialSpendingPlan also deletes the budget.
+                    If budgetdatemodified_before_create.Equals(budgetdatemodified_after_create) Then
+                        bWasBudgetCreated = True
+                    End If
+
+                    If Not String.IsNullOrEmpty(budget.ErrorMessage) Then
+                        msg = "Error creating budget: " & budget.ErrorMessage
+                        Return msg
+                    End If
+                End If
+            Catch ex As Exception
+                msg = "Error Creating Budget: " & ex.Message
+                Return msg
+            End Try
+
+            sPlan.BudgetId = budget.BudgetId
+            ' The plan is saved before any item is read, because each item carries
+            ' sPlan.SpendingPlanId.
+            sPlan.Persist()
+
+            categoryList = LuAdminBudgetCategory.ListForSpendingPlan()
+            For idx = 0 To categoryList.Count - 1
+                lastRow = ReadCategory(sheet1, lastRow, categoryList.Item(idx), sPlan.SpendingPlanId, bItemServiceDropdowns)
+                ' Zero is ReadCategory's signal for an unknown code. The partial plan, its items
+                ' and a budget created here are removed.
+                If lastRow = 0 Then
+                    RemovePartialSpendingPlan(sPlan.Id, budget, bWasBudgetCreated)
+                    msg = "Invalid Service/Item Code(s)"
+                    Return msg
+                End If
+            Next
+            If Not isDataFlag Then
+                RemovePartialSpendingPlan(sPlan.Id, budget, bWasBudgetCreated)
+                msg = "There is no data in this Spending Plan"
+                Return msg
+            Else
+                bSuccess = SpendingPlanItem.CleanUpIncompleteItems(sPlan.Id)
+                If bIsBudgetChanged Then budget.Persist()
+                If budgetIdFromSpendingPlan = 0 Then
+                    msg = "Successfully created budget and Spending Plan."
+                    Return msg
+                Else
+                    msg = "Successfully created Spending Plan."
                     Return msg
                 End If
             End If
-        Catch ex As Exception
-            msg = "Error Creating Budget: " & ex.Message
-            Return msg
+        Finally
+            book1.Close()
+            excelEngine1.Dispose()
         End Try
-
-        sPlan.BudgetId = budget.BudgetId
-        ' The plan is saved before any item is read, because each item carries
-        ' sPlan.SpendingPlanId.
-        sPlan.Persist()
-
-        categoryList = LuAdminBudgetCategory.ListForSpendingPlan()
-        For idx = 0 To categoryList.Count - 1
-            lastRow = ReadCategory(sheet1, lastRow, categoryList.Item(idx), sPlan.SpendingPlanId, bItemServiceDropdowns)
-            ' Zero is ReadCategory's signal for an unknown code. The partial plan, its items
-            ' and a budget created here are removed.
-            If lastRow = 0 Then
-                RemovePartialSpendingPlan(sPlan.Id, budget, bWasBudgetCreated)
-                msg = "Invalid Service/Item Code(s)"
-                Return msg
-            End If
-        Next
-        If Not isDataFlag Then
-            RemovePartialSpendingPlan(sPlan.Id, budget, bWasBudgetCreated)
-            msg = "There is no data in this Spending Plan"
-            Return msg
-        Else
-            bSuccess = SpendingPlanItem.CleanUpIncompleteItems(sPlan.Id)
-            If budgetIdFromSpendingPlan = 0 Then
-                msg = "Successfully created budget and Spending Plan."
-                Return msg
-            Else
-                msg = "Successfully created Spending Plan."
-                Return msg
-            End If
-        End If
     End Function
 
     ''' <summary>

@@ -452,18 +452,18 @@ Public Class SpendingPlanHeader
         Dim dateError As StringBuilder = New StringBuilder
         Dim stringSeparator As String = ""
 
-        If Not IsDate(BudgetEffectiveDate) Then
+        If Not IsDate(CELL_BUDGET_EFFECTIVEDATE.Value) Then
             dateError.Append("Invalid Budget Effective Date.")
             stringSeparator = "; "
         End If
 
-        If Not IsDate(BudgetEndDate) Then
+        If Not IsDate(CELL_BUDGET_ENDDATE.Value) Then
             dateError.Append(stringSeparator)
             stringSeparator = "; "
             dateError.Append("Invalid Budget End Date.")
         End If
 
-        If IsDate(BudgetEndDate) And IsDate(BudgetEffectiveDate) Then
+        If IsDate(CELL_BUDGET_ENDDATE.Value) And IsDate(CELL_BUDGET_EFFECTIVEDATE.Value) Then
             ' Equal start and end dates are allowed; only a start after the end is reported.
             If BudgetEffectiveDate.CompareTo(BudgetEndDate) > 0 Then
                 dateError.Append(stringSeparator)
@@ -471,25 +471,25 @@ Public Class SpendingPlanHeader
                 dateError.Append("Budget Start Date should not be after end date.")
             End If
         End If
-        If Not IsDate(SpendingPlanStartDate) Then
+        If Not IsDate(CELL_SPENDINGPLAN_STARTDATE.Value) Then
             dateError.Append(stringSeparator)
             stringSeparator = "; "
             dateError.Append("Invalid Spending Plan Start Date.")
         End If
-        If Not IsDate(SpendingPlanEndDate) Then
+        If Not IsDate(CELL_SPENDINGPLAN_ENDDATE.Value) Then
             dateError.Append(stringSeparator)
             stringSeparator = "; "
             dateError.Append("Invalid Spending Plan End Date.")
         End If
 
         'Spending plan start date must not be blank
-        If (Not IsDate(SpendingPlanStartDate)) Then
+        If (Not IsDate(CELL_SPENDINGPLAN_STARTDATE.Value)) Then
             dateError.Append(stringSeparator)
             stringSeparator = "; "
             dateError.Append("Invalid Spending Plan Start Date.")
         End If
 
-        If IsDate(SpendingPlanStartDate) And IsDate(SpendingPlanEndDate) Then
+        If IsDate(CELL_SPENDINGPLAN_STARTDATE.Value) And IsDate(CELL_SPENDINGPLAN_ENDDATE.Value) Then
             If SpendingPlanStartDate.CompareTo(SpendingPlanEndDate) > 0 Then
                 dateError.Append(stringSeparator)
                 stringSeparator = "; "

@@ -12,6 +12,10 @@ Public Class ParticipantFormTests
         Dim logo As String = Path.Combine(Work, "logo.png")
         ' A 1x1 PNG.
         IO.File.WriteAllBytes(logo, Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="))
+        ' An employee list field whose list has no items yet.
+        Dim fields As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "SpecialFieldDisplay.xml")
+        IO.File.WriteAllText(fields, IO.File.ReadAllText(fields).Replace("</ArrayOfSpecialFieldDisplay>",
+            "<SpecialFieldDisplay><SpecialFieldId>5</SpecialFieldId><TableName>ParticipantEmployee</TableName><FieldName>Shift</FieldName><FieldTypeName>Text</FieldTypeName><FieldControlType>DropDown</FieldControlType><HasDataSource>true</HasDataSource><IsRequired>false</IsRequired></SpecialFieldDisplay></ArrayOfSpecialFieldDisplay>"))
         Assert.True(New ParticipantFormMaker().CreateNewForm(file, "Priverio", logo, "Department of Aging"))
         Using stream As Stream = IO.File.OpenRead(file)
             Assert.Equal(7, NPOI.SS.UserModel.WorkbookFactory.Create(stream).GetAllPictures().Count)
@@ -32,6 +36,8 @@ Public Class ParticipantFormTests
         Assert.Equal("Low Salt", personal.Names("SpecialFields_Diet").RefersToRange.Worksheet.Range(81, 10).Value)
         Assert.Equal("Participant Entry Form - Employees", book.Worksheets(5).Range(3, 4).DisplayText)
         Assert.NotNull(book.Worksheets(5).Range("Employees_SpecialField_Uniform_10"))
+        Assert.NotNull(book.Worksheets(5).Range("Employees_SpecialField_Shift_10"))
+        Assert.Null(book.Worksheets(5).Names("Shift"))
         Assert.NotNull(book.Worksheets(6).Range("Medical Providers_SpecialtyId10"))
     End Sub
 
@@ -39,7 +45,7 @@ Public Class ParticipantFormTests
     Public Sub DownloadPopulatedFormFillsTheFormFromTheStoredParticipant()
         Dim blank As String = WorkFile("blank.xls")
         Dim file As String = New ParticipantFormDownloader().DownloadPopulatedForm(1, blank, "Priverio", "", "Department of Aging")
-        Assert.Equal(WorkFile("ParticipantForm_DoeJane.xls"), file)
+        Assert.Equal(WorkFile("ParticipantForm_DoeJane_1.xls"), file)
         Assert.True(IO.File.Exists(blank))
         Dim book As IWorkbook = Open(file)
         Dim personal As IWorksheet = book.Worksheets(0)

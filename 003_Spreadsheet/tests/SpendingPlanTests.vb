@@ -124,6 +124,17 @@ Public Class SpendingPlanTests
         Assert.Equal("Successfully created Spending Plan.", confirmed.Message)
         Assert.Equal(2, StoredPlan.Retrieve(confirmed.Plan.Id).Version)
 
+        ' A plan downloaded with its budget as current offers the amount for editing; the new amount is
+        ' kept only once the upload is confirmed.
+        Dim current As IWorkbook = Open(New Spreadsheet.SpendingPlan().DownloadSpendingPlan(confirmed.Plan.Id, Template("plan.xls"), Start, Finish, 1, False, 2, False, "Plan 2024", True))
+        Dim amount As New SpendingPlanHeader(current.Worksheets(0))
+        amount.BudgetAmount = 13000
+        current.SaveAs(WorkFile("amount.xls"))
+        Assert.StartsWith("Confirm: ", Upload(WorkFile("amount.xls")).Message)
+        Assert.Equal(12000.0, Budget.Retrieve(1).BudgetAmount)
+        Assert.Equal("Successfully created Spending Plan.", Upload(WorkFile("amount.xls"), confirmed:=True).Message)
+        Assert.Equal(13000.0, Budget.Retrieve(1).BudgetAmount)
+
         Dim book As IWorkbook = Open(file)
         Dim header As New SpendingPlanHeader(book.Worksheets(0))
         header.SpendingPlanStartDate = New Date(2024, 3, 1)
@@ -147,6 +158,9 @@ Public Class SpendingPlanTests
         header.SpendingPlanStartDate = New Date(2025, 6, 1)
         Assert.False(header.DatesValid())
         Assert.Equal("Spending Plan Start Date should not be after end date.", header.DatesErrorMessage)
+        book.Worksheets(0).Range(11, 8).Value = ""
+        Assert.False(header.DatesValid())
+        Assert.Equal("Invalid Spending Plan End Date.", header.DatesErrorMessage)
         book.SaveAs(WorkFile("dates.xls"))
         Assert.Throws(Of Exception)(Function() Upload(WorkFile("dates.xls")))
     End Sub
