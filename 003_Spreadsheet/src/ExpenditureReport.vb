@@ -139,13 +139,12 @@ Public Class ExpenditureReport
     Private Function WriteCategory(ByVal sheet1 As IWorksheet, ByVal currentRow As Integer, ByRef lastcolumn As Integer, ByVal category As LuAdminBudgetCategory, ByVal spendingPlanId As Integer)
         Dim firstColumnIndex As Integer
         Dim cell As IRange
-        Dim numberOfColumns As Integer
         Dim firstRow As Integer
         Dim lastRow As Integer
-        Dim fieldName As String
+        Dim formula As String
         Dim categoryName As String = ""
         Dim j As Integer
-        Dim dohColumn As Integer
+        Dim dateOfServiceColumn As Integer
         Dim collHeaders As List(Of LuAdminBudgetCategoryHeader)
         Dim i As Integer
         Dim itemList As New List(Of Priverio.DataCore.Budget.ExpenditureReportItem)
@@ -157,7 +156,6 @@ Public Class ExpenditureReport
         End If
 
         firstRow = currentRow + 1
-        numberOfColumns = 0
 
         lastRow = totalColumn
 
@@ -184,7 +182,7 @@ Public Class ExpenditureReport
                 If i = collHeaders.Count - 1 Then firstColumnIndex = totalColumn - 1
                 'Store The DATE_OF_SERVICE column from DOM tool and store the DateFieldColumn
                 If collHeaders(i).IsDateOfService Then
-                    dohColumn = firstColumnIndex
+                    dateOfServiceColumn = firstColumnIndex
                     dateOfServiceField = collHeaders(i).DisplayName
                 End If
 
@@ -230,12 +228,12 @@ Public Class ExpenditureReport
                             sheet1.Range(j, firstColumnIndex).Value = itemList(l).ItemValue
                         End If
                     Else
-                        fieldName = SpendingPlanHeader.GetFormula(collHeaders, i, j, sheet1.Names)
+                        formula = SpendingPlanHeader.GetFormula(collHeaders, i, j, sheet1.Names)
 
                         If collHeaders(i).IsTotalCostField Then
-                            sheet1.Range(j, firstColumnIndex).Formula = SpendingPlanHeader.WrapDateOfService(collHeaders, i, j, fieldName)
+                            sheet1.Range(j, firstColumnIndex).Formula = SpendingPlanHeader.WrapDateOfService(collHeaders, i, j, formula)
                         Else
-                            sheet1.Range(j, firstColumnIndex).Formula = fieldName
+                            sheet1.Range(j, firstColumnIndex).Formula = formula
                         End If
                     End If
                     l += 1
@@ -270,7 +268,7 @@ Public Class ExpenditureReport
                 sheet1.Range(currentRow, totalColumn - 2).CellStyle.HorizontalAlignment = ExcelHAlign.HAlignRight
                 sheet1.Range(currentRow, totalColumn - 2).CellStyle.Font.Bold = True
                 sheet1.Range(currentRow, totalColumn - 1).BorderAround(ExcelLineStyle.Medium, Color.Black)
-                sheet1.Range(currentRow, totalColumn - 1).Formula = GetConditionalSumFormula(firstRow + 3, lastRow, firstColumnIndex - 1, dohColumn)
+                sheet1.Range(currentRow, totalColumn - 1).Formula = GetConditionalSumFormula(firstRow + 3, lastRow, firstColumnIndex - 1, dateOfServiceColumn)
                 sheet1.Range(currentRow, totalColumn - 1).CellStyle.NumberFormat = "$0.00"
                 lastcolumn = totalColumn - 1
                 If Not summaryTable.ContainsKey(categoryName) Then
@@ -355,14 +353,11 @@ Public Class ExpenditureReport
     Private Function ReadCategory(ByVal sheet1 As IWorksheet, ByVal currentRow As Integer, ByRef lastcolumn As Integer, ByVal category As LuAdminBudgetCategory, ByVal spendingPlanId As Integer, ByVal loginName As String, ByVal dateModified As Date, ByVal bCheckServiceAndItemCodes As Boolean)
         Dim firstColumn As Integer = 1
         Dim maxColumn As Integer = totalColumn - 1
-        Dim firstRow As Integer
         Dim lastRow As Integer
-        Dim dohColumn As Integer
         Dim collHeaders As List(Of LuAdminBudgetCategoryHeader)
         Dim i As Integer
         Dim headerDesc As String
         Dim j As Integer
-        Dim cell As IRange
         Dim itemList As List(Of Priverio.DataCore.LookupTables.LuItemCode)
         Dim itemItem As Priverio.DataCore.LookupTables.LuItemCode
         Dim serviceList As List(Of Priverio.DataCore.LookupTables.LuServiceCode)
@@ -384,12 +379,9 @@ Public Class ExpenditureReport
         itemList = LuItemCode.ListAll
         serviceList = Priverio.DataCore.LookupTables.LuServiceCode.ListAll
         For i = 0 To collHeaders.Count - 1
-            cell = sheet1.Range(currentRow, firstColumn)
             Do While sheet1.Range(currentRow - 1, firstColumn).Value = Nothing And firstColumn < maxColumn
                 firstColumn += 1
             Loop
-            Dim fieldCount As Integer
-            fieldCount = 0
             headerDesc = sheet1.Range(currentRow - 1, firstColumn).DisplayText
 
             For j = currentRow To lastRow
@@ -402,8 +394,8 @@ Public Class ExpenditureReport
                     'Fix the Preparer address not able to save issue Bug- 5429
                     Select Case sheet1.Range(j, firstColumn).CellStyle.NumberFormat
                         Case Is = """$""0.00"
-                            Dim dblConvert As Decimal = CDec(sheet1.Range(j, firstColumn).DisplayText)
-                            field.ItemValue = dblConvert.ToString("$#,##0.00;-$#,##0.00")
+                            Dim amount As Decimal = CDec(sheet1.Range(j, firstColumn).DisplayText)
+                            field.ItemValue = amount.ToString("$#,##0.00;-$#,##0.00")
                         Case Is = "0.00"
                             field.ItemValue = sheet1.Range(j, firstColumn).DisplayText
                         Case Is = "0"
@@ -431,7 +423,6 @@ Public Class ExpenditureReport
                     field.LastModified = loginName
                     field.Persist()
                 End If
-                fieldCount += 1
             Next
             firstColumn += collHeaders(i).ColumnSpan
         Next
@@ -471,7 +462,7 @@ Public Class ExpenditureReport
             Dim participant As Participant = Priverio.DataCore.Entities.Participant.Retrieve(participantId)
             Dim budget As Budget = Budget.Retrieve(budgetId)
             If participantId <> inputParticipantId Then
-                Dim msg As String = "The Expenditure spreadsheet file is for a participant named " + participant.FullName + ".  You are currently working with " + DirectCast(Priverio.DataCore.Entities.Participant.Retrieve(inputParticipantId), Priverio.DataCore.Entities.Participant).FullName + ".  Upload has been canceled."
+                Dim msg As String = "The Expenditure spreadsheet file is for a participant named " + participant.FullName + ".  You are currently working with " + Priverio.DataCore.Entities.Participant.Retrieve(inputParticipantId).FullName + ".  Upload has been canceled."
                 Throw New Exception(msg)
             End If
 

@@ -50,10 +50,10 @@ Public Class ParticipantFormDownloader
         PopulateMedicalInfo(medicalSheet, downloadparticipant.Physicians)
 
         'now save to a location that we*ll passit to download later
-        Dim x As String = blankParticipantForm.Substring(0, blankParticipantForm.LastIndexOf("\"))
+        Dim folder As String = blankParticipantForm.Substring(0, blankParticipantForm.LastIndexOf("\"))
         ' "Smith, John" with id 7 becomes "ParticipantForm_SmithJohn_7.xls". The id keeps apart
         ' the files of participants with the same full name.
-        Dim filePath As String = x & "\" & "ParticipantForm_" & downloadparticipant.FullName.Replace(",", "").Replace(" ", "") & "_" & participantId & ".xls"
+        Dim filePath As String = folder & "\" & "ParticipantForm_" & downloadparticipant.FullName.Replace(",", "").Replace(" ", "") & "_" & participantId & ".xls"
         workbook.SaveAs(filePath)
         workbook.Close()
         excelEngine.Dispose()
@@ -296,8 +296,8 @@ Public Class ParticipantFormDownloader
                     Dim lp As Entities.LocalProgram = Entities.LocalProgram.Retrieve(id)
                     Return lp.LocalProgramName
                 Case "Race"
-                    Dim e As LookupTables.LuRace = LookupTables.LuRace.Retrieve(id)
-                    Return e.Description
+                    Dim race As LookupTables.LuRace = LookupTables.LuRace.Retrieve(id)
+                    Return race.Description
                 Case "FileStatus"
                     Dim cs As LookupTables.LuCaseStatus = LookupTables.LuCaseStatus.Retrieve(id)
                     Return cs.Description

@@ -63,20 +63,20 @@ Public Class ParticipantFormMaker
 
         ' Tab order comes from these indexes, not from the order of the calls below: Personal,
         ' Program, Agency, Guardian, Representative, Employees, Medical.
-        Dim sheet As IWorksheet = workbook.Worksheets(0)
-        Dim sheet2 As IWorksheet = workbook.Worksheets(1)
-        Dim sheet8 As IWorksheet = workbook.Worksheets(2)
+        Dim sheetPersonalInfo As IWorksheet = workbook.Worksheets(0)
+        Dim sheetProgramInfo As IWorksheet = workbook.Worksheets(1)
+        Dim sheetAgency As IWorksheet = workbook.Worksheets(2)
         Dim sheetEmployee As IWorksheet = workbook.Worksheets(5)
-        Dim sheet3 As IWorksheet = workbook.Worksheets(3)
-        Dim sheet5 As IWorksheet = workbook.Worksheets(4)
+        Dim sheetLegalGuardian As IWorksheet = workbook.Worksheets(3)
+        Dim sheetParticipantRep As IWorksheet = workbook.Worksheets(4)
         Dim sheetMedicalProvider As IWorksheet = workbook.Worksheets(6)
 
-        CreatePersonalInfoSheet(workbook, sheet)
-        CreateProgramInfoSheet(workbook, sheet2)
+        CreatePersonalInfoSheet(workbook, sheetPersonalInfo)
+        CreateProgramInfoSheet(workbook, sheetProgramInfo)
         CreateEmployeeWorkSheet(workbook, sheetEmployee)
-        CreateLegalGuardianSheet(workbook, sheet3)
-        CreateAgencySheet(workbook, sheet8)
-        CreateParticipantRepSheet(workbook, sheet5)
+        CreateLegalGuardianSheet(workbook, sheetLegalGuardian)
+        CreateAgencySheet(workbook, sheetAgency)
+        CreateParticipantRepSheet(workbook, sheetParticipantRep)
         CreateMedicalProviderSheet(workbook, sheetMedicalProvider)
 
         ' The workbook must be closed and the engine disposed after saving to release the file.
@@ -189,24 +189,24 @@ Public Class ParticipantFormMaker
     Private Sub AddSpecialFieldsToForm(ByVal sht As IWorksheet, ByVal tableId As Integer, ByVal startRow As Integer)
 
         Dim col As Integer
-        Dim val As Integer
+        Dim row As Integer
 
         Dim tableName As String = LookupTables.LuAdminTableList.Retrieve(tableId).TableName
 
         Dim specialFieldList As List(Of SpecialFieldDisplay) = SpecialFieldDisplay.ListByType(tableName)
 
-        val = startRow
+        row = startRow
         Dim dropStart As Integer = 10
         For i = 0 To specialFieldList.Count - 1
 
             If IsEven(i) Then
-                val = val + 2
-                col = 3
+                row = row + 2
+                col = COL_Value1
             Else
-                col = 6
+                col = COL_Value2
             End If
 
-            SetTitleText(sht.Range(val, col - 1), specialFieldList(i).FieldName, specialFieldList)
+            SetTitleText(sht.Range(row, col - 1), specialFieldList(i).FieldName, specialFieldList)
 
 
             Dim valFormat As String = ""
@@ -215,14 +215,14 @@ Public Class ParticipantFormMaker
                 valFormat = "mm/dd/yyyy"
             End If
 
-            SetFieldName(sht.Workbook, sht.Range(val, col), specialFieldList(i).FieldName, valFormat)
+            SetFieldName(sht.Workbook, sht.Range(row, col), specialFieldList(i).FieldName, valFormat)
 
 
             If specialFieldList(i).HasDataSource = True Then
                 Dim specialList As ArrayList = CreateSpecialFieldItemList(AdminSpecialFieldListItems.ListByField(specialFieldList(i).SpecialFieldId, "SpecialFieldId"))
                 ' Each range name is "SpecialFields_" plus the field name, so field names must be
                 ' unique within the table.
-                CreateDropDown(sht.Range(val, col), dropStart, "SpecialFields_" & specialFieldList(i).FieldName, specialFieldList(i).FieldName, specialList)
+                CreateDropDown(sht.Range(row, col), dropStart, "SpecialFields_" & specialFieldList(i).FieldName, specialFieldList(i).FieldName, specialList)
                 dropStart = dropStart + 1
             End If
 
@@ -319,10 +319,9 @@ Public Class ParticipantFormMaker
     End Function
     Private Function IsEven(ByVal val As Integer) As Boolean
 
-        Dim result As Integer
         Dim remainder As Integer = 0
 
-        result = System.Math.DivRem(val, 2, remainder)
+        System.Math.DivRem(val, 2, remainder)
 
         If remainder = 0 Then
             Return True
@@ -546,8 +545,8 @@ Public Class ParticipantFormMaker
         SetDefaultBackground(employeeSheet, "Employees")
         ' These lists go in columns 2 to 4 from row 80 down, below the ten entry rows (6 to 15).
         ' They must exist before the SetValidation calls below can find their names.
-        CreateDropDownUnattached(employeeSheet, 2, "EmployeeType", LuEmployeeType.ListAllArrayList())
-        CreateDropDownUnattached(employeeSheet, 3, "EmployeeServiceType", LuEmployeeServiceType.ListAllArrayList())
+        CreateDropDownUnattached(employeeSheet, DDL_EMPLOYEETYPE, "EmployeeType", LuEmployeeType.ListAllArrayList())
+        CreateDropDownUnattached(employeeSheet, DDL_EMPLOYEE_SERVICETYPE, "EmployeeServiceType", LuEmployeeServiceType.ListAllArrayList())
 
         CreateDropDownUnattached(employeeSheet, 4, "ClearedForWork", GetTrueFalseList())
 
@@ -605,12 +604,6 @@ Public Class ParticipantFormMaker
 
         AddSpecialFieldsToTable(employeeSheet, C_TABLE_EMPLOYEES, startRow, LBL_colIndex)
 
-        Dim specialCol As List(Of SpecialFieldDisplay) = SpecialFieldDisplay.ListByType(CStr(C_TABLE_EMPLOYEES))
-
-        For i = 0 To specialCol.Count - 1
-
-        Next
-
         employeeSheet.Protect("", ExcelSheetProtection.UnLockedCells)
 
     End Sub
@@ -624,8 +617,8 @@ Public Class ParticipantFormMaker
 
         ' IsPrimary uses column 7 so it stays clear of columns 9 and up, which
         ' AddSpecialFieldsToTable fills.
-        CreateDropDownUnattached(medicalSheet, 2, "MedicalSpecialty", LuMedicalSpecialty.ListAllArrayList())
-        CreateDropDownUnattached(medicalSheet, 7, "IsPrimary", GetTrueFalseList())
+        CreateDropDownUnattached(medicalSheet, DDL_SPECIALTY, "MedicalSpecialty", LuMedicalSpecialty.ListAllArrayList())
+        CreateDropDownUnattached(medicalSheet, DDL_YESNO, "IsPrimary", GetTrueFalseList())
 
         For i = 1 To 10
             'make an invisible cell to hold the required field id.
@@ -733,8 +726,8 @@ Public Class ParticipantFormMaker
         ' Workbook-level names are prefixed with the sheet name, so the same field name can appear
         ' on several sheets without the names clashing, but it must be unique within a sheet. For
         ' example, "Employees_ParticipantEmployeeId3" refers to A8.
-        Dim name1 As String = fieldBox.Worksheet.Name & "_" & fieldName
-        book.Names.Add(name1, fieldBox)
+        Dim rangeName As String = fieldBox.Worksheet.Name & "_" & fieldName
+        book.Names.Add(rangeName, fieldBox)
 
         fieldBox.CellStyle.Locked = True
 
@@ -747,8 +740,8 @@ Public Class ParticipantFormMaker
     ''' </summary>
     Private Sub SetFieldName(ByVal book As IWorkbook, ByVal fieldBox As IRange, ByVal fieldName As String)
 
-        Dim name1 As String = fieldBox.Worksheet.Name & "_" & fieldName
-        book.Names.Add(name1, fieldBox)
+        Dim rangeName As String = fieldBox.Worksheet.Name & "_" & fieldName
+        book.Names.Add(rangeName, fieldBox)
 
         fieldBox.CellStyle.Locked = False
         fieldBox.CellStyle.Color = Color.White

@@ -203,7 +203,6 @@ Public Class ParticipantFormUploader
                     ' Special field names put an underscore before the row number, unlike the
                     ' fixed columns. Field "X" in row 3 is "Employees_SpecialField_X_3".
                     Dim key As String = "Employees_SpecialField_" & field.FieldName & "_" & row
-                    Dim specialFieldValue As Admin.SpecialFieldValue = empl.SpecialFieldValueById(field.SpecialFieldId)
                     Dim data As String = employeeSheet.Range(key).Value
                     empl.SetSpecialField(field.FieldName, data)
                 Next
@@ -268,7 +267,6 @@ Public Class ParticipantFormUploader
                     ' Same naming as employee special fields: field "X" in row 2 is "Medical
                     ' Providers_SpecialField_X_2".
                     Dim key As String = "Medical Providers_SpecialField_" & field.FieldName & "_" & row
-                    Dim specialFieldValue As Admin.SpecialFieldValue = doctor.SpecialFieldValueById(field.SpecialFieldId)
                     Dim data As String = medicalSheet.Range(key).Value
                     doctor.SetSpecialField(field.FieldName, data)
                 Next
@@ -283,8 +281,8 @@ Public Class ParticipantFormUploader
     Private Function PhoneFormat(ByVal phoneNumber As String) As String
         Dim result As String = phoneNumber
         If Len(phoneNumber) > 0 And Len(phoneNumber) < 10 Then
-            Dim l As String = 10 - Len(phoneNumber)
-            For i As Integer = 1 To CInt(l)
+            Dim l As Integer = 10 - Len(phoneNumber)
+            For i As Integer = 1 To l
                 result = "0" & result
             Next
         End If

@@ -163,7 +163,7 @@ Public Class SpendingPlan
         Dim firstDataRow As Integer = 3
         Dim lastDataRow As Integer = firstDataRow + lst.Count
         Dim firstDataCol As Integer = 2
-        Dim shift As Object = 100
+        Dim shift As Integer = 100
         Dim mainSheet As IWorksheet = sht.Workbook.Worksheets(0)
 
         If rangeName.StartsWith("ServiceCode") Then
@@ -329,22 +329,18 @@ Public Class SpendingPlan
         Dim eRow As Integer
         Dim r As IRange
         Dim col As Integer
-        Dim category_ending_column As Integer
 
         Dim namesList As New NamedRangeHolder
         namesList.AddDefaultValue("Start Date", spendingPlanStartDate.ToShortDateString)
         namesList.AddDefaultValue("End Date", spendingPlanEndDate.ToShortDateString)
 
         col = 1
-        Dim rowIdx As Integer
-        Dim colIdx As Integer
+        Dim dataRow As Integer
 
         If category.NumberOfLines > 0 Then
 
             currentRow = currentRow + 2
             bRow = currentRow + 1
-            rowIdx = 1
-            category_ending_column = totalColumn
             sheet1.Range(currentRow, 1).Value = category.DisplayName
             SpendingPlanHeader.SetHeaderStyle(sheet1.Range(currentRow, 1))
             currentRow = currentRow + 1
@@ -370,36 +366,36 @@ Public Class SpendingPlan
                 ' Sets the title row, one above the headings, to height 40.
                 sheet1.Rows(currentRow - 1).RowHeight = 40
 
-                For colIdx = currentRow + 1 To eRow
+                For dataRow = currentRow + 1 To eRow
                     If spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan > 1 Then
-                        sheet1.Range(colIdx, col, colIdx, col + spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan - 1).Merge()
-                        sheet1.Range(colIdx, col, colIdx, col + spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan - 1).BorderAround(ExcelLineStyle.Medium, Color.Black)
+                        sheet1.Range(dataRow, col, dataRow, col + spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan - 1).Merge()
+                        sheet1.Range(dataRow, col, dataRow, col + spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan - 1).BorderAround(ExcelLineStyle.Medium, Color.Black)
                     Else
-                        sheet1.Range(colIdx, col).BorderAround(ExcelLineStyle.Medium, Color.Black)
+                        sheet1.Range(dataRow, col).BorderAround(ExcelLineStyle.Medium, Color.Black)
                     End If
                     ' The first column never gets a formula. A formula failure is rethrown
                     ' with the heading name for the administrator.
                     If spendingPlanCategoryHeader(catHeaderIdx).IsInFormula And catHeaderIdx > 0 Then
                         Try
-                            sheet1.Range(colIdx, col).Formula = SpendingPlanHeader.GetFormula(spendingPlanCategoryHeader, catHeaderIdx, colIdx, sheet1.Names)
+                            sheet1.Range(dataRow, col).Formula = SpendingPlanHeader.GetFormula(spendingPlanCategoryHeader, catHeaderIdx, dataRow, sheet1.Names)
                         Catch ex As Exception
                             Throw New Exception("Mismatch found when creating the spending plan formula for " & spendingPlanCategoryHeader(catHeaderIdx).DisplayName & ".  Please ask your administrator to validate the spreadsheet setup.")
                         End Try
                     Else
                         ' Input cells are unlocked and white so they stay editable when the
                         ' sheet is protected.
-                        sheet1.Range(colIdx, col).CellStyle.Locked = False
-                        sheet1.Range(colIdx, col).CellStyle.Color = Color.White
+                        sheet1.Range(dataRow, col).CellStyle.Locked = False
+                        sheet1.Range(dataRow, col).CellStyle.Color = Color.White
                     End If
                     Select Case spendingPlanCategoryHeader(catHeaderIdx).ItemFormat
                         Case "currency"
-                            sheet1.Range(colIdx, col).CellStyle.NumberFormat = "$0.00"
+                            sheet1.Range(dataRow, col).CellStyle.NumberFormat = "$0.00"
                         Case "decimal"
-                            sheet1.Range(colIdx, col).CellStyle.NumberFormat = "0.00"
+                            sheet1.Range(dataRow, col).CellStyle.NumberFormat = "0.00"
                         Case "integer"
-                            sheet1.Range(colIdx, col).CellStyle.NumberFormat = "0"
+                            sheet1.Range(dataRow, col).CellStyle.NumberFormat = "0"
                         Case "date"
-                            sheet1.Range(colIdx, col).CellStyle.NumberFormat = "mm/dd/yyyy"
+                            sheet1.Range(dataRow, col).CellStyle.NumberFormat = "mm/dd/yyyy"
                         Case Else
                     End Select
                 Next
@@ -569,11 +565,9 @@ Public Class SpendingPlan
         Dim r As IRange
         Dim col As Integer
         Dim spendingPlanItems As New List(Of SpendingPlanItem)
-        Dim category_ending_column As Integer
 
         bRow = currentRow + 1
         col = 0
-        category_ending_column = totalColumn
 
         Dim namesList As New NamedRangeHolder
         ' Without default dates, empty date cells stay blank.
@@ -585,7 +579,7 @@ Public Class SpendingPlan
         currentRow = currentRow + 2
         col = 1
         Dim rowIdx As Integer
-        Dim colIdx As Integer
+        Dim dataRow As Integer
         If category.NumberOfLines > 0 Then
             sheet1.Range(currentRow, 1).Value = category.DisplayName
             SpendingPlanHeader.SetHeaderStyle(sheet1.Range(currentRow, 1))
@@ -610,22 +604,22 @@ Public Class SpendingPlan
                 End If
                 sheet1.Rows(currentRow - 1).RowHeight = 40
                 rowIdx = 0
-                For colIdx = currentRow + 1 To eRow
+                For dataRow = currentRow + 1 To eRow
                     If spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan > 1 Then
-                        sheet1.Range(colIdx, col, colIdx, col + spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan - 1).Merge()
-                        sheet1.Range(colIdx, col, colIdx, col + spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan - 1).BorderAround(ExcelLineStyle.Medium, Color.Black)
+                        sheet1.Range(dataRow, col, dataRow, col + spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan - 1).Merge()
+                        sheet1.Range(dataRow, col, dataRow, col + spendingPlanCategoryHeader(catHeaderIdx).ColumnSpan - 1).BorderAround(ExcelLineStyle.Medium, Color.Black)
                     Else
-                        sheet1.Range(colIdx, col).BorderAround(ExcelLineStyle.Medium, Color.Black)
+                        sheet1.Range(dataRow, col).BorderAround(ExcelLineStyle.Medium, Color.Black)
                     End If
                     If Not spendingPlanCategoryHeader(catHeaderIdx).IsInFormula Then
-                        sheet1.Range(colIdx, col).CellStyle.Locked = False
-                        sheet1.Range(colIdx, col).CellStyle.Color = Color.White
+                        sheet1.Range(dataRow, col).CellStyle.Locked = False
+                        sheet1.Range(dataRow, col).CellStyle.Color = Color.White
                         If spendingPlanItems.Count > rowIdx Then
-                            sheet1.Range(colIdx, col).Value = spendingPlanItems(rowIdx).ItemValue
+                            sheet1.Range(dataRow, col).Value = spendingPlanItems(rowIdx).ItemValue
                         End If
                     Else
                         Try
-                            sheet1.Range(colIdx, col).Formula = SpendingPlanHeader.GetFormula(spendingPlanCategoryHeader, catHeaderIdx, colIdx, sheet1.Names)
+                            sheet1.Range(dataRow, col).Formula = SpendingPlanHeader.GetFormula(spendingPlanCategoryHeader, catHeaderIdx, dataRow, sheet1.Names)
                         Catch e As Exception
                             Throw New Exception("Mismatch found when creating the spending plan formula for " & spendingPlanCategoryHeader(catHeaderIdx).DisplayName & ".  Please ask your administrator to validate the spreadsheet setup.")
                         End Try
@@ -634,13 +628,13 @@ Public Class SpendingPlan
                     rowIdx += 1
                     Select Case spendingPlanCategoryHeader(catHeaderIdx).ItemFormat
                         Case "currency"
-                            sheet1.Range(colIdx, col).CellStyle.NumberFormat = "$0.00"
+                            sheet1.Range(dataRow, col).CellStyle.NumberFormat = "$0.00"
                         Case "decimal"
-                            sheet1.Range(colIdx, col).CellStyle.NumberFormat = "0.00"
+                            sheet1.Range(dataRow, col).CellStyle.NumberFormat = "0.00"
                         Case "integer"
-                            sheet1.Range(colIdx, col).CellStyle.NumberFormat = "0"
+                            sheet1.Range(dataRow, col).CellStyle.NumberFormat = "0"
                         Case "date"
-                            sheet1.Range(colIdx, col).CellStyle.NumberFormat = "mm/dd/yyyy"
+                            sheet1.Range(dataRow, col).CellStyle.NumberFormat = "mm/dd/yyyy"
                         Case Else
                     End Select
                 Next
@@ -753,7 +747,6 @@ Public Class SpendingPlan
             If catHeaderIdx = spendingPlanCategoryHeaders.Count - 1 Then
                 col = category_ending_column
             End If
-            Dim rowIdx As Integer = 0
             headingname = sheet1.Range(currentRow - 1, col).Value
             For row As Integer = currentRow To eRow
 
@@ -819,7 +812,6 @@ Public Class SpendingPlan
                     End If
                     sp.Persist()
                 End If
-                rowIdx += 1
             Next
             col = col + spendingPlanCategoryHeaders(catHeaderIdx).ColumnSpan
         Next
@@ -840,7 +832,6 @@ Public Class SpendingPlan
     Public Function UploadSpendingPlan(spendingPlanFilename As String, inputParticipantId As Integer, logonId As String, ByRef returnSpendingPlan As Priverio.DataCore.Budget.SpendingPlan, bAlreadyConfirmed As Boolean, bItemServiceDropdowns As Boolean) As String
 
         Dim msg As String = ""
-        Dim tmpmsg As String
         Dim excelEngine1 As New ExcelEngine
         Dim book1 As IWorkbook
         Dim equalsStr As String = "="
@@ -851,12 +842,12 @@ Public Class SpendingPlan
         Dim check_dates_valid As Priverio.DataCore.Budget.SpendingPlan.DateValidationType
         Dim participantIDFromSpendingPlan As Integer
         Dim participant As Participant
-        Dim participant2 As Participant
+        Dim currentParticipant As Participant
         Dim categoryList As List(Of LuAdminBudgetCategory)
         Dim sPlan As Priverio.DataCore.Budget.SpendingPlan
         Dim sheet1 As IWorksheet
         Dim sph As SpendingPlanHeader
-        Dim msg1 As String = ""
+        Dim budgetNote As String = ""
         Dim bIsBudgetChanged As Boolean = False
         Dim bSuccess As Boolean
         Dim bWasBudgetCreated As Boolean
@@ -884,16 +875,16 @@ Public Class SpendingPlan
             participantIDFromSpendingPlan = sph.ParticipantId
             participant = Participant.Retrieve(participantIDFromSpendingPlan)
             If participantIDFromSpendingPlan <> inputParticipantId Then
-                participant2 = Participant.Retrieve(inputParticipantId)
+                currentParticipant = Participant.Retrieve(inputParticipantId)
 
-                msg = "The Spending plan spreadsheet file is for a participant named " & participant.FullName() & ".  You are currently working with " & participant2.FullName() & ".  Upload has been canceled."
+                msg = "The Spending plan spreadsheet file is for a participant named " & participant.FullName() & ".  You are currently working with " & currentParticipant.FullName() & ".  Upload has been canceled."
                 Throw New Exception(msg)
             End If
             ' A zero budget id means the workbook came from a blank template. InsertBudget only
             ' builds the budget; it is saved further down.
             If budgetIdFromSpendingPlan = 0 Then
                 budget = InsertBudget(sph, logonId)
-                msg1 = String.Format(".  PLEASE NOTE: Budget Amount of {0} will be associated with all spending plan versions.", sph.BudgetAmount.ToString)
+                budgetNote = String.Format(".  PLEASE NOTE: Budget Amount of {0} will be associated with all spending plan versions.", sph.BudgetAmount.ToString)
             Else
                 budget = Priverio.DataCore.Budget.Budget.Retrieve(budgetIdFromSpendingPlan)
                 If budget.ParticipantId <> inputParticipantId Then
@@ -904,16 +895,15 @@ Public Class SpendingPlan
                 ' the upload returns for confirmation or with an error.
                 If sph.BudgetAmount <> budget.BudgetAmount And sph.IsBudgetEditable Then
                     bIsBudgetChanged = True
-                    msg1 = String.Format(".  PLEASE NOTE: Budget Amount will be modified from {0} to {1} for all spending plan versions.", budget.BudgetAmount.ToString, sph.BudgetAmount.ToString)
+                    budgetNote = String.Format(".  PLEASE NOTE: Budget Amount will be modified from {0} to {1} for all spending plan versions.", budget.BudgetAmount.ToString, sph.BudgetAmount.ToString)
                     budget.BudgetAmount = sph.BudgetAmount
                 End If
             End If
             ' "TotalAmount" is the name WriteSummarySection gives the total cell. A workbook
             ' without a numeric total there is treated as empty.
-            Dim tmpmsg1 = sheet1.Names("TotalAmount").RefersToRange.DisplayText
-            If Not IsNumeric(tmpmsg1) Then
-                tmpmsg = "This report does not have any data."
-                Return tmpmsg
+            Dim totalAmountText = sheet1.Names("TotalAmount").RefersToRange.DisplayText
+            If Not IsNumeric(totalAmountText) Then
+                Return "This report does not have any data."
             End If
             ' returnSpendingPlan must be supplied by the caller. Its fields are overwritten and it
             ' is handed back with the new version.
@@ -927,7 +917,7 @@ Public Class SpendingPlan
             sPlan.EndDate = sph.SpendingPlanEndDate
 
             check_dates_valid = sPlan.CheckDatesValid(participantIDFromSpendingPlan, msg, idx)
-            sPlan.Version = CInt(idx)
+            sPlan.Version = idx
             returnSpendingPlan = sPlan
 
             ' Only an unconfirmed NeedsUserConfirmation, ErrorMessage and Warning stop here. Valid
@@ -941,17 +931,14 @@ Public Class SpendingPlan
                     ' bAlreadyConfirmed set to True.
                     If Not bAlreadyConfirmed Then
                         If bIsBudgetChanged Then
-                            msg = msg & "  " & msg1
+                            msg = msg & "  " & budgetNote
                         End If
-                        Dim msg2 As String = "Confirm: " & msg
-                        Return msg2
+                        Return "Confirm: " & msg
                     End If
                 Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.ErrorMessage
-                    Dim msg2 As String = "Error: " & msg
-                    Return msg2
+                    Return "Error: " & msg
                 Case Priverio.DataCore.Budget.SpendingPlan.DateValidationType.Warning
-                    Dim msg2 As String = "Error: " & msg
-                    Return msg2
+                    Return "Error: " & msg
             End Select
 
             ' Reading starts one row above where writing started. Each ReadCategory offset (+3,

@@ -47,7 +47,7 @@ Public Class SpendingPlanHeader
     Private CELL_FMSATAX_INVISIBLE As IRange
     Private CELL_PARTICIPANTID_INVISIBLE As IRange
     Private CELL_BUDGETID_INVISIBLE As IRange
-    Private CELL_SPENDINGPAN_ID_INVISIBLE As IRange
+    Private CELL_SPENDINGPLAN_ID_INVISIBLE As IRange
     ''' <summary>
     ''' Header cells use rows 1 to 13. The version row and label are placed from this constant, and
     ''' callers read it through LastHeaderRow.
@@ -169,8 +169,8 @@ Public Class SpendingPlanHeader
         CELL_PARTICIPANTID_INVISIBLE.CellStyle.Font.RGBColor = Color.FromArgb(&HDD, &HDD, &HDD)
         CELL_FMSATAX_INVISIBLE = activeSheet.Range(4, 1)
         CELL_FMSATAX_INVISIBLE.CellStyle.Font.RGBColor = Color.FromArgb(&HDD, &HDD, &HDD)
-        CELL_SPENDINGPAN_ID_INVISIBLE = activeSheet.Range(2, 2)
-        CELL_SPENDINGPAN_ID_INVISIBLE.CellStyle.Font.RGBColor = Color.FromArgb(&HDD, &HDD, &HDD)
+        CELL_SPENDINGPLAN_ID_INVISIBLE = activeSheet.Range(2, 2)
+        CELL_SPENDINGPLAN_ID_INVISIBLE.CellStyle.Font.RGBColor = Color.FromArgb(&HDD, &HDD, &HDD)
     End Sub
 
     'Properties
@@ -320,14 +320,14 @@ Public Class SpendingPlanHeader
         Get
             Dim iSpendingPlanID As Integer
             Try
-                iSpendingPlanID = Convert.ToInt32(CELL_SPENDINGPAN_ID_INVISIBLE.Value)
+                iSpendingPlanID = Convert.ToInt32(CELL_SPENDINGPLAN_ID_INVISIBLE.Value)
             Catch ex As Exception
                 iSpendingPlanID = 0
             End Try
             Return iSpendingPlanID
         End Get
         Set(ByVal Value As Integer)
-            CELL_SPENDINGPAN_ID_INVISIBLE.Value = Value.ToString
+            CELL_SPENDINGPLAN_ID_INVISIBLE.Value = Value.ToString
         End Set
     End Property
 
@@ -599,8 +599,7 @@ Public Class SpendingPlanHeader
             FileStatus = luCaseStatus.Description
         End If
         FMSATaxRate = Priverio.DataCore.Budget.FMSATaxRate.RetrieveMostCurrentByFmsaId(participantObject.FMSAId).TaxRate
-        ' The integer is converted to a string and converted back by the property setter.
-        ParticipantId = participantObject.ParticipantId.ToString
+        ParticipantId = participantObject.ParticipantId
     End Sub
 
     ''' <summary>
@@ -774,10 +773,9 @@ Public Class SpendingPlanHeader
     End Function
     Public Shared Function GetCellName(ByVal rw As Integer, ByVal col As Integer) As String
         'Return the name of an Excel cell given the row and column numbers.
-        Dim i As Integer = rw
         ' Maps column 1 to "A" through column 26 to "Z" only. For example, row 14 and column 3
         ' give "C14". Column 27 and above do not produce a valid column name.
-        GetCellName = Chr(col + 65 - 1).ToString & i.ToString
+        GetCellName = Chr(col + 65 - 1) & rw.ToString
     End Function
 
 End Class
