@@ -254,13 +254,13 @@ Public Class FinancialSubNav
         Dim CharSeparators() As Char = {","c}
         ' Entries are split on commas and not trimmed. "Budget,History" marks two tabs, but
         ' "Budget, History" yields " History", which matches no caption.
-        Dim MonArray() As String = inputstring.Split(CharSeparators)
+        Dim tabNames() As String = inputstring.Split(CharSeparators)
 
         ' A fresh list replaces any earlier one, so names from a previous value never linger.
         Me.invalidTabsList = New ArrayList()
 
-        For x = 0 To MonArray.Length - 1
-            Me.invalidTabsList.Add(MonArray(x))
+        For x = 0 To tabNames.Length - 1
+            Me.invalidTabsList.Add(tabNames(x))
         Next
 
 
@@ -271,8 +271,6 @@ Public Class FinancialSubNav
 
             Dim navclass As String = "subNav"
             Dim navheight As String = "28px;"
-            Dim navdivtop As String = "<div style=""position:relative; left:128px; top:0px;"">"
-            Dim imghr As String = "<img src=""../images/subNavSep.gif""  alt=""Navigation Separator"" style=""position:relative;top:9px;"" />"
 
             Dim IsSmallButtons As Boolean = False
 
@@ -283,7 +281,6 @@ Public Class FinancialSubNav
 
                 navclass = "subNavThird"
                 navheight = "20px;"
-                navdivtop = "<div style=""position:relative; left:128px; top:0px;"">"
 
                 IsSmallButtons = True
             End If

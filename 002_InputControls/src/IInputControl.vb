@@ -3,8 +3,8 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' Common contract for the input controls. DataSource, DataTextField, DataValueField, Items and
-''' SelectedIndexChanged give nothing in the two controls here: they return Nothing or empty
-''' strings, and the setters discard their input.
+''' SelectedIndexChanged serve the list controls. The other controls return Nothing or empty
+''' strings for them, and their setters discard the input.
 ''' </summary>
 Public Interface IInputControl
 
@@ -71,14 +71,14 @@ Public Interface IInputControl
     Property IsSpecialFieldControl As Boolean
 
     ''' <summary>
-    ''' Fixed per class: "SSN" or "Text". Setting it has no effect.
+    ''' Fixed per class, e.g. "SSN" or "Text". Setting it has no effect.
     ''' </summary>
     Property ControlType As String
 
     ReadOnly Property Items As System.Web.UI.WebControls.ListItemCollection
 
     ''' <summary>
-    ''' Both controls return Value unchanged.
+    ''' The value as shown to a reader, e.g. a list item's text instead of its value.
     ''' </summary>
     ReadOnly Property DisplayText As String
     Event SelectedIndexChanged()

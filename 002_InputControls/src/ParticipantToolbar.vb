@@ -327,12 +327,12 @@ Public Class ParticipantToolbar : Inherits WebControl
 
     Private Function CurrentPageEquals(ByVal hrefValue As String) As Boolean
         ' RawUrl keeps any query string, which is cut off before the comparison.
-        Dim s As String = HttpContext.Current.Request.RawUrl.Split("?"c)(0).ToUpper
+        Dim currentPath As String = HttpContext.Current.Request.RawUrl.Split("?"c)(0).ToUpper
         'RawUrl = "/CDMWEB/Case/casePersonal.aspx"
-        Dim s2 As String = hrefValue.Replace("~", HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c)).ToUpper
+        Dim hrefPath As String = hrefValue.Replace("~", HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c)).ToUpper
 
         'hrefValue - "~/case/casePersonal.aspx", application path should be "/CDMWEB/"
-        If s2.Equals(s) Then
+        If hrefPath.Equals(currentPath) Then
             Return True
         Else
             Return False

@@ -303,7 +303,6 @@ Public Class SSNInputControl
             If Not value.IsEmpty Then
                 EnsureChildControls()
                 ViewState("Width") = value
-                Dim cutback As Integer = ControlWidth.Value - 10
             End If
         End Set
     End Property

@@ -117,7 +117,6 @@ Public Class ScrollingGridView
 
     Protected Sub RenderSingleTableContents(ByVal output As System.Web.UI.HtmlTextWriter)
         Dim tableHead As String
-        Dim tableBody As String
         ' Worked numbers: header widths of 100px and 150px give a row width of "268px" and an
         ' inner width of "250px". A height of 200 gives "225px".
         Dim fullRowWidth As String = CStr(GetOuterTableWidthValue() + 18) & "px"

@@ -275,7 +275,6 @@ Public Class SpendingPlan
 
         currentRow = currentRow + 1
         Dim formula As String
-        Dim saveRow As Integer = currentRow
         Dim name As String
 
         For Each name In summaryList
