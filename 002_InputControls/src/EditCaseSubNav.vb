@@ -282,11 +282,11 @@ Public Class EditCaseSubNav
         ' Entries must match the captions exactly, because Contains compares whole strings.
         ' "Personal,Notes" marks two tabs, but "Personal, Notes" gives " Notes" with a leading
         ' space, which matches nothing.
-        Dim defaultList() As String = s.Split(New Char() {","c})
+        Dim tabNames() As String = s.Split(New Char() {","c})
         invalidTabsList = New System.Collections.ArrayList()
         Dim i As Integer = 0
-        While i < defaultList.Length
-            invalidTabsList.Add(defaultList(i))
+        While i < tabNames.Length
+            invalidTabsList.Add(tabNames(i))
             i = i + 1
         End While
     End Sub

@@ -184,7 +184,7 @@ Partial Public Class PhoneInputControl
         Dim threeDigitValidator1Callout As New AjaxControlToolkit.ValidatorCalloutExtender()
         threeDigitValidator1Callout.ID = "vcoOne"
         threeDigitValidator1Callout.TargetControlID = "compare_One"
-        threeDigitValidator1Callout.Width = Unit.Pixel("200")
+        threeDigitValidator1Callout.Width = Unit.Pixel(200)
         Me.Controls.Add(threeDigitValidator1Callout)
 
         Dim threeDigitValidator2 As New CustomValidator()
@@ -198,7 +198,7 @@ Partial Public Class PhoneInputControl
         Dim threeDigitValidator2Callout As New AjaxControlToolkit.ValidatorCalloutExtender()
         threeDigitValidator2Callout.ID = "vcoTwo"
         threeDigitValidator2Callout.TargetControlID = "compare_Two"
-        threeDigitValidator2Callout.Width = Unit.Pixel("200")
+        threeDigitValidator2Callout.Width = Unit.Pixel(200)
         Me.Controls.Add(threeDigitValidator2Callout)
 
         Dim fourDigitValidator1 As New CustomValidator()
@@ -214,7 +214,7 @@ Partial Public Class PhoneInputControl
         Dim fourDigitValidator1Callout As New AjaxControlToolkit.ValidatorCalloutExtender()
         fourDigitValidator1Callout.ID = "vcoThree"
         fourDigitValidator1Callout.TargetControlID = "compare_Three"
-        fourDigitValidator1Callout.Width = Unit.Pixel("200")
+        fourDigitValidator1Callout.Width = Unit.Pixel(200)
         Me.Controls.Add(fourDigitValidator1Callout)
 
     End Sub

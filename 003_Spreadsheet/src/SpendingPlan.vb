@@ -434,7 +434,7 @@ Public Class SpendingPlan
                 sheet1.Range(currentRow, col).CellStyle.Locked = False
                 sheet1.Range(currentRow, col).CellStyle.Color = Color.White
                 sheet1.Range(currentRow, col).CellStyle.NumberFormat = "$0.00"
-                sheet1.Range(currentRow, col).Value = CStr(0)
+                sheet1.Range(currentRow, col).Value = "0"
                 If Not summaryTable.ContainsKey(category.DisplayName) Then
                     'add to subtotal table
                     summaryTable.Add(category.DisplayName, String.Format("={0}", SpendingPlanHeader.GetCellName(currentRow, col)))
@@ -680,7 +680,7 @@ Public Class SpendingPlan
                     sheet1.Range(currentRow, col).Value = spendingPlanItems(0).ItemValue
                 Else
                     ' An empty category writes 0 so the summary formula has a value.
-                    sheet1.Range(currentRow, col).Value = CStr(0)
+                    sheet1.Range(currentRow, col).Value = "0"
                 End If
                 If Not summaryTable.ContainsKey(category.DisplayName) Then
                     'add to subtotals
