@@ -121,7 +121,6 @@ Public Class ParticipantToolbar : Inherits WebControl
             "<td style=""width:18px;height:83px;"" ></td> ")
             Dim i As Integer
             Dim tb As List(Of ToolbarItem) = Itemlist
-            Dim leftPosition As Integer = C_STARTING_LEFT_POSITION
             For i = 0 To tb.Count - 1
 
                 WriteToolbarTable(output, tb.Item(i))
@@ -347,20 +346,8 @@ Public Class ParticipantToolbar : Inherits WebControl
     ''' not be Nothing.
     ''' </summary>
     Private Function FullPath(ByVal pathName As String) As String
-        Dim prefix As String = ""
-        Dim isSecure As Boolean
-
-
         If pathName.StartsWith("~") Then
             'in as virtual path
-            If HttpContext.Current.Request.ServerVariables("HTTPS") = "on" Then
-                prefix = "https://"
-                isSecure = True
-            Else
-                prefix = "http://"
-                isSecure = False
-            End If
-
             If pathName.Length > 1 Then
                 Return HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & pathName.Substring(1)
 

@@ -39,7 +39,7 @@ Public Class ScrollingGridView
 
     Protected Overrides Sub RenderContents(ByVal output As System.Web.UI.HtmlTextWriter)
         Const tableStart = "<table class=""{0}"" summary=""{1}"" cellspacing=""{2}"" cellpadding=""{3}"" align=""{4}"" rules=""cols"" border=""1"" style=""border-color:{5};border-style:Solid;{6}border-collapse:collapse;{7}"" id=""{8}"">"
-        Dim bid As String
+        Dim scrollPosition As String
         output.Write(String.Format(tableStart, CssClass, "", CellSpacing.ToString, CellPadding.ToString, HorizontalAlign.ToString, GetColor(BorderColor), GetWidthString, GetFixedLayoutHTML(True), ClientID))
         '  sample of table start tag:
         '  <table class="AdminGridTable" summary="" cellspacing="5" 
@@ -67,11 +67,11 @@ Public Class ScrollingGridView
         ' set on the client survives each post. It defaults to "0" on the first request. The field
         ' name comes from ID, not ClientID, so Request.Item reads the same name that was rendered.
         If Not String.IsNullOrEmpty(HttpContext.Current.Request.Item(HiddenId)) Then
-            bid = HttpContext.Current.Request.Item(HiddenId).ToString
+            scrollPosition = HttpContext.Current.Request.Item(HiddenId).ToString
         Else
-            bid = "0"
+            scrollPosition = "0"
         End If
-        output.Write(String.Format("<input type=""hidden"" id=""{0}"" name=""{0}"" value=""{1}"">", HiddenId, HttpUtility.HtmlAttributeEncode(bid)))
+        output.Write(String.Format("<input type=""hidden"" id=""{0}"" name=""{0}"" value=""{1}"">", HiddenId, HttpUtility.HtmlAttributeEncode(scrollPosition)))
 
     End Sub
 
@@ -525,18 +525,18 @@ Public Class ScrollingGridView
 
     End Sub
     Private Shared Function AppPathName() As String
-        Dim port As String = ""
+        Dim scheme As String = ""
         Dim isSecure As Boolean
         ' The scheme comes from the HTTPS server variable. Only the exact value "on" counts as
         ' secure.
         If HttpContext.Current.Request.ServerVariables.Item("HTTPS") = "on" Then
-            port = "https://"
+            scheme = "https://"
             isSecure = True
         Else
-            port = "http://"
+            scheme = "http://"
             isSecure = False
         End If
-        Return (port & GetHostName(isSecure) & HttpContext.Current.Request.ApplicationPath)
+        Return (scheme & GetHostName(isSecure) & HttpContext.Current.Request.ApplicationPath)
     End Function
 
     Private Shared Function GetHostName(ByVal isSecure As Boolean) As String
